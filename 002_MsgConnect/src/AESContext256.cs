@@ -1,0 +1,34 @@
+namespace MsgConnect
+{
+	class AESContext256
+	{
+		// Expanded key
+		public uint[] ExpandedKey;
+
+		public byte[] Vector;
+		// Remaining buffer from processing
+		public byte[] Tail;
+		public uint TailLen;
+
+		public AESContext256()
+		{
+			Tail			= new byte [16];
+			Vector			= new byte [16];
+			ExpandedKey		= new uint [64];
+			TailLen			= 0;
+		}
+
+		public object Clone()
+		{
+			AESContext256 c = new AESContext256();
+
+			c.ExpandedKey= (uint[])ExpandedKey.Clone();
+			c.Vector= (byte[])Vector.Clone();
+			c.Tail = (byte[])Tail.Clone();
+			c.TailLen = TailLen;
+
+			return c;
+		}
+
+	}
+}

@@ -1,0 +1,14 @@
+namespace MsgConnect
+{
+	public class MCAESKeyRecord
+	{
+		public MCAESKeyRecord()
+		{
+		}
+
+		public string Remote;
+
+		public uint[] EncKey;
+		public uint[] DecKey;
+	}
+}

@@ -1,0 +1,9 @@
+namespace MsgConnect
+{
+	public class MCSocketConnectionEntry
+	{
+		public MCSocketConnectionEntry()
+		{
+		}
+	}
+}

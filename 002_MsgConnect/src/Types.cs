@@ -1,0 +1,26 @@
+using System;
+using System.Runtime.InteropServices;
+
+namespace MsgConnect
+{
+    // cross-platform types
+
+    public struct SECURITY_DESCRIPTOR
+    {
+        private byte Revision;
+        private byte Sbz1;
+        private SecurityDescriptorControlFlags Control;
+        private System.IntPtr Owner;
+        private System.IntPtr Group;
+        private System.IntPtr Sacl;
+        private System.IntPtr Dacl;
+        public static readonly int SizeOf = Marshal.SizeOf(typeof(SECURITY_DESCRIPTOR));
+    }
+    public struct SECURITY_ATTRIBUTES
+    {
+        public uint nLength;
+        public IntPtr lpSecurityDescriptor;
+        public int bInheritHandle;
+        public static readonly int SizeOf = Marshal.SizeOf(typeof(SECURITY_ATTRIBUTES));
+    }
+}
