@@ -141,6 +141,12 @@ Module ModuleGral
     Public ActMonitor As Integer
     Public idioma As Integer
     Public RegRes As Integer
+    ''' <summary>
+    ''' Address of the activation server that writereg asks; it points at this machine, where the
+    ''' stand-in under stubs/activation answers.
+    ''' </summary>
+    Public ActivServer As String = "127.0.0.1"
+    Public ActivPort As Integer = 8370
     Declare Function OpenProcess Lib "kernel32" (ByVal dwDesiredAccess As Integer, ByVal bInheritHandle As Integer, ByVal dwProcessId As Integer) As Integer
     Declare Function GetExitCodeProcess Lib "kernel32" (ByVal hProcess As Integer, ByRef lpExitCode As Integer) As Integer
     ''' <summary>
@@ -467,6 +473,102 @@ err_Renamed:
 err_Renamed:
         WriteZone = -1
     End Function
+    ''' <summary>
+    ''' Loads the zone list that WriteZone and WriteZoneAppend keep in Zlist.dll into the engine,
+    ''' one AddListZone per non-empty line. With no Zlist.dll there is nothing to load.
+    ''' </summary>
+    Public Sub LoadZone()
+        On Error GoTo err_Renamed
+        Dim fic As Integer, txt As String
+        If Not My.Computer.FileSystem.FileExists(My.Application.Info.DirectoryPath & "\Zlist.dll") Then Exit Sub
+        fic = FreeFile
+        FileOpen(fic, My.Application.Info.DirectoryPath & "\Zlist.dll", OpenMode.Input)
+        Do While Not EOF(fic)
+            txt = LineInput(fic)
+            If txt <> "" Then AddListZone(txt)
+        Loop
+        FileClose(fic)
+        Exit Sub
+err_Renamed:
+        FileClose(fic)
+    End Sub
+    ''' <summary>
+    ''' Loads the engine from the program folder. Loadingflag is True only while loading, so a
+    ''' second start waits for this one; engineup is 0 when the engine is up and -1 when the
+    ''' engine could not be loaded at all.
+    ''' </summary>
+    Public Sub LoaderSub()
+        On Error GoTo err_Renamed
+        Loadingflag = True
+        engineup = LoadEngine(My.Application.Info.DirectoryPath)
+        Loadingflag = False
+        Exit Sub
+err_Renamed:
+        engineup = -1
+        Loadingflag = False
+    End Sub
+    ''' <summary>
+    ''' Deletes the file now, clearing a read-only attribute first; a file that cannot be deleted
+    ''' stays where it is, and the caller checks for it afterwards.
+    ''' </summary>
+    Public Sub ultradelete(ByVal Path As String)
+        On Error Resume Next
+        SetAttr(Path, FileAttribute.Normal)
+        System.IO.File.Delete(Path)
+    End Sub
+    ''' <summary>
+    ''' Asks Windows to delete the file at the next reboot: MoveFileEx with no new name and
+    ''' MOVEFILE_DELAY_UNTIL_REBOOT. Like the caller, it does not wait for an answer.
+    ''' </summary>
+    Public Sub DestroyOnReboot(ByVal Path As String)
+        On Error Resume Next
+        MoveFileEx(Path, vbNullString, MOVEFILE_DELAY_UNTIL_REBOOT)
+    End Sub
+    ''' <summary>
+    ''' Appends one line to the service's logbook, LogBook.log in the application folder: the time,
+    ''' the message and the event, separated by "|".
+    ''' </summary>
+    Public Sub AddEvent(ByVal Mensaje As String, ByVal Evento As String)
+        On Error GoTo err_Renamed
+        Dim fic As Integer
+        fic = FreeFile
+        FileOpen(fic, My.Application.Info.DirectoryPath & "\LogBook.log", OpenMode.Append)
+        PrintLine(fic, Format(Now, "dd/MM/yyyy HH:mm:ss") & "|" & Mensaje & "|" & Evento)
+        FileClose(fic)
+        Exit Sub
+err_Renamed:
+        FileClose(fic)
+    End Sub
+    ''' <summary>
+    ''' Keeps the GUI's scan-window settings, as the GUI sends them, in CnfWdns.cnf in the
+    ''' application folder; each call replaces the previous ones.
+    ''' </summary>
+    Public Sub writeCnfWdns(ByVal txt As String)
+        On Error GoTo err_Renamed
+        Dim fic As Integer
+        fic = FreeFile
+        FileOpen(fic, My.Application.Info.DirectoryPath & "\CnfWdns.cnf", OpenMode.Output)
+        PrintLine(fic, txt)
+        FileClose(fic)
+        Exit Sub
+err_Renamed:
+        FileClose(fic)
+    End Sub
+    ''' <summary>
+    ''' Keeps the GUI's last-scan text in lastscan and in LastScan.log in the application folder.
+    ''' </summary>
+    Public Sub writeLastScan(ByVal txt As String)
+        On Error GoTo err_Renamed
+        Dim fic As Integer
+        lastscan = txt
+        fic = FreeFile
+        FileOpen(fic, My.Application.Info.DirectoryPath & "\LastScan.log", OpenMode.Output)
+        PrintLine(fic, txt)
+        FileClose(fic)
+        Exit Sub
+err_Renamed:
+        FileClose(fic)
+    End Sub
     ''' <summary>
     ''' Encrypts with a TextEncryption built from the module-level bytHash, then turns the cipher
     ''' bytes into uppercase hex text so the result can be stored as a plain string. decripto

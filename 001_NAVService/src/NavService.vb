@@ -28,6 +28,61 @@ Partial Public Class NavService
         FrmDbg = New FormDbg
 
     End Sub
+
+    Protected Overrides Sub OnStart(ByVal args() As String)
+        Dim Archivo As Integer
+
+        pID = GetCurrentProcessId()
+        ProcessIdToSessionId(pID, SID)
+
+        Messenger = New MCMessenger
+        Queue = New MCQueue
+        Queue.QueueName = "PELDEVIOServiceQueue"
+        Queue.Messenger = Messenger
+        Transport = New MCMMFTransport
+        Transport.Messenger = Messenger
+        Transport.MessengerName = "Session\" & SID & "\PELDEVIOService"
+        Transport.Active = True
+
+        exitcom = True
+        ComDipatch.RunWorkerAsync()
+
+        If My.Computer.FileSystem.FileExists(My.Application.Info.DirectoryPath & "\NSF.cnf") Then
+            Archivo = FreeFile()
+            FileOpen(Archivo, My.Application.Info.DirectoryPath & "\NSF.cnf", OpenMode.Input)
+            Do While Not EOF(Archivo)
+                RefreshConf(decripto(LineInput(Archivo)))
+            Loop
+            FileClose(Archivo)
+        End If
+        If My.Computer.FileSystem.FileExists(My.Application.Info.DirectoryPath & "\NSR.cnf") Then
+            Archivo = FreeFile()
+            FileOpen(Archivo, My.Application.Info.DirectoryPath & "\NSR.cnf", OpenMode.Input)
+            Do While Not EOF(Archivo)
+                loadreg(decripto(LineInput(Archivo)))
+            Loop
+            FileClose(Archivo)
+        End If
+        LastPatch = getLastPatchAsk()
+        TimerReg_Elapsed(TimerReg, Nothing)
+
+        BackgroundDebug.RunWorkerAsync()
+        BackgroundLoader.RunWorkerAsync()
+        TimerReg.Enabled = True
+        TimerPatch.Enabled = True
+    End Sub
+
+    Protected Overrides Sub OnStop()
+        TimerReg.Enabled = False
+        TimerPatch.Enabled = False
+        TimerRLoad.Enabled = False
+        If Monitor.IsBusy Then
+            UnLoadMonitor()
+        End If
+        Unloadengines()
+        Transport.Active = False
+        exitcom = False
+    End Sub
     Private Sub BackgroundDebug_DoWork(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles BackgroundDebug.DoWork
         FrmDbg.ShowDialog()
     End Sub
@@ -45,6 +100,21 @@ Partial Public Class NavService
         RMl = LoadMonitor()
         FrmDbg.txtdbg.Text = FrmDbg.txtdbg.Text & "Terminó monitoreo:" & RMl & vbCrLf
     End Sub
+
+    Private Sub BackgroundLoader_DoWork(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles BackgroundLoader.DoWork
+        FrmDbg.txtdbg.Text = FrmDbg.txtdbg.Text & "Inicializando" & vbCrLf
+        LoadZone()
+        LoaderSub()
+        If engineup <> 0 Then
+            FrmDbg.txtdbg.Text = FrmDbg.txtdbg.Text & "Motor error:" & engineup & vbCrLf
+        Else
+            FrmDbg.txtdbg.Text = FrmDbg.txtdbg.Text & "Motor inicializado" & vbCrLf
+            If ActMonitor = 1 And Not caduced Then
+                LoadZone()
+                Monitor.RunWorkerAsync()
+            End If
+        End If
+    End Sub
     Private Sub pingme()
         Dim Reply, Response As MCMessage
         Dim Res As Integer
@@ -55,7 +125,7 @@ Partial Public Class NavService
         Reply = New MCMessage
         Reply.MsgCode = 200
 
-        Res = Messenger.SendMessage("MMF:Session\" & SID & "\" & "PELDEVIOServer|PELDEVIOServerQueue", Reply)
+        Res = Messenger.SendMessage("MMF:Session\" & SID & "\" & "PELDEVIOServer|PELDEVIOServerQueue", Reply, Nothing)
     End Sub
     Private Function getLastPatchAsk() As String
         Dim Arch As Integer
@@ -177,7 +247,8 @@ loadcnfc:
         alertobj = ""
 
 
-        strdata = System.Text.Encoding.Unicode.GetString(Args.Message.Data)
+        strdata = ""
+        If Args.Message.Data IsNot Nothing Then strdata = System.Text.Encoding.Unicode.GetString(Args.Message.Data)
         Delim = "�"
 
         If Args.Message.MsgCode <> 15 Then
@@ -623,7 +694,7 @@ loadcnfc:
             Case 20      'Verifica Cuarentena
                 Paths = Split(strdata, "|")
                 If UBound(Paths) >= 2 AndAlso IsInQuarantineFolder(Paths(1)) Then
-                    My.Computer.FileSystem.DeleteFile(Paths(1))
+                    ultradelete(Paths(1))
                     If My.Computer.FileSystem.FileExists(Paths(1)) Then
                         Args.Message.Result = 0
                     Else
@@ -654,6 +725,7 @@ merr:   FrmDbg.txtdbg.Text = FrmDbg.txtdbg.Text & "Error en " & Args.Message.Msg
     End Sub
 
     Private Function IsInQuarantineFolder(ByVal filePath As String) As Boolean
+        If CStr(QuarenteneFolder) = "" Or filePath = "" Then Return False
         Dim baseDir As String = System.IO.Path.GetFullPath(System.IO.Path.Combine(My.Application.Info.DirectoryPath, CStr(QuarenteneFolder)))
         If Not baseDir.EndsWith(System.IO.Path.DirectorySeparatorChar.ToString()) Then
             baseDir = baseDir & System.IO.Path.DirectorySeparatorChar
@@ -704,6 +776,85 @@ merr:   FrmDbg.txtdbg.Text = FrmDbg.txtdbg.Text & "Error en " & Args.Message.Msg
         FileClose(Archivo)
     End Sub
 
+    ' Lee el texto de configuración del GUI, "Nombre=valor" separados por "|", en las mismas
+    ' variables que writeConf guarda; los nombres que no conoce se ignoran.
+    Private Sub RefreshConf(ByVal strdata As String)
+        Dim t As Integer, Varx As String, strline As String
+        For Each strline In Split(strdata, "|")
+            t = InStr(1, strline, "=", CompareMethod.Text)
+            If t > 1 Then
+                Varx = strline.Substring(t)
+                Select Case strline.Substring(0, t - 1)
+                    Case "ArchiveScan" : ArchiveScan = Val(Varx)
+                    Case "MailboxScan" : MailboxScan = Val(Varx)
+                    Case "PacketScan" : PacketScan = Val(Varx)
+                    Case "DeepScan" : DeepScan = Val(Varx)
+                    Case "DatabaseSource" : DatabaseSource = Varx
+                    Case "UpdateFrom" : UpdateFrom = Varx
+                    Case "OtherLocation" : OtherLocation = Varx
+                    Case "AutomaticUpdade" : AutomaticUpdade = Val(Varx)
+                    Case "UpdateProxy" : UpdateProxy = Val(Varx)
+                    Case "IPProxy" : IPProxy = Varx
+                    Case "PortProxy" : PortProxy = Varx
+                    Case "DomainProxy" : DomainProxy = Varx
+                    Case "UserNameProxy" : UserNameProxy = Varx
+                    Case "PasswordProxy" : PasswordProxy = Varx
+                    Case "QuarenteneFolder" : QuarenteneFolder = Varx
+                    Case "DeleteFilesAfter" : DeleteFilesAfter = Val(Varx)
+                    Case "diadeSemana" : diadeSemana = Varx
+                    Case "diadelmes" : diadelmes = Val(Varx)
+                    Case "hora" : hora = Varx
+                    Case "planificador" : planificador = Val(Varx)
+                    Case "ActMonitor" : ActMonitor = Val(Varx)
+                    Case "NotTryClean" : NotTryClean = Val(Varx)
+                    Case "NotUpdates" : NotUpdates = Val(Varx)
+                    Case "RealtimeType" : RealtimeType = Val(Varx)
+                    Case "OndemmandType" : OndemmandType = Val(Varx)
+                    Case "HiddeRiskBar" : HiddeRiskBar = Val(Varx)
+                End Select
+            End If
+        Next
+    End Sub
+
+    ' Activación: manda los datos del GUI al servidor de activación (ActivServer:ActivPort) por
+    ' Sckt y espera su respuesta hasta que TimerConnect vence. Devuelve 0 si no hubo respuesta y 1
+    ' si el servidor la rechazó; este programa no tiene aquí otra respuesta ni escribe registro.
+    Private Function writereg(ByVal strdata As String) As Integer
+        RegRes = 0
+        waitvar = True
+        Sckt = New SocketCliente
+        If Sckt.Conectar(ActivServer, ActivPort) Then
+            TimerConnect.Enabled = True
+            Sckt.Enviar(strdata)
+            Do While waitvar And TimerConnect.Enabled
+                Sleep(50)
+            Loop
+            TimerConnect.Enabled = False
+            Sckt.Cerrar()
+        End If
+        Sckt = Nothing
+        writereg = RegRes
+    End Function
+
+    Private Sub Sckt_DatosRecibidos(ByVal datos As String) Handles Sckt.DatosRecibidos
+        FrmDbg.txtdbg.Text = FrmDbg.txtdbg.Text & "Activación: " & datos & vbCrLf
+        RegRes = 1
+        waitvar = False
+    End Sub
+
+    Private Sub Sckt_Desconectado() Handles Sckt.Desconectado
+        waitvar = False
+    End Sub
+
+    ' Detiene la protección en tiempo real (el monitor) y marca el servicio en pausa.
+    Private Sub HoldService()
+        flagpaused = True
+        If Monitor.IsBusy Then
+            UnLoadMonitor()
+        End If
+        FrmDbg.txtdbg.Text = FrmDbg.txtdbg.Text & "Monitor en pausa" & vbCrLf
+    End Sub
+
     Private Sub TimerConnect_Tick(ByVal sender As Object, ByVal e As System.EventArgs)
         TimerConnect.Enabled = False
 
@@ -713,6 +864,41 @@ merr:   FrmDbg.txtdbg.Text = FrmDbg.txtdbg.Text & "Error en " & Args.Message.Msg
         UpdOnRowError = 0
         UPDSub()
         Updatingflag = 0
+    End Sub
+
+    ' Actualiza las firmas desde UpdateFrom y OtherLocation con Update del motor (UpdateA), que
+    ' las instala en la carpeta del programa y recarga; el avance va a la ventana de depuración.
+    ' UpdateError queda en 0 si se actualizó, o en el código de error del motor (-1 si falló la
+    ' llamada misma).
+    Private Sub UPDSub()
+        Dim res As Integer
+        On Error GoTo upderr
+        FrmDbg.txtdbg.Text = FrmDbg.txtdbg.Text & multilanguage("Comenzando actualización") & vbCrLf
+        If engineup <> 0 Then
+            UpdateError = 4
+            FrmDbg.txtdbg.Text = FrmDbg.txtdbg.Text & multilanguage("Servicio no inicializado") & vbCrLf
+            Exit Sub
+        End If
+        FrmDbg.txtdbg.Text = FrmDbg.txtdbg.Text & multilanguage("Buscando actualizaciones") & vbCrLf
+        res = UpdateA(CStr(UpdateFrom), CStr(OtherLocation))
+        UpdateError = res
+        Select Case res
+            Case 0
+                FrmDbg.txtdbg.Text = FrmDbg.txtdbg.Text & multilanguage("Firmas actualizadas") & vbCrLf
+                FrmDbg.txtdbg.Text = FrmDbg.txtdbg.Text & multilanguage("Actualización finalizada") & vbCrLf
+            Case 1
+                FrmDbg.txtdbg.Text = FrmDbg.txtdbg.Text & multilanguage("Ubicación de actualización inválida") & vbCrLf
+            Case 3
+                FrmDbg.txtdbg.Text = FrmDbg.txtdbg.Text & multilanguage("Error de escritura verifica su carpeta local") & vbCrLf
+            Case 4
+                FrmDbg.txtdbg.Text = FrmDbg.txtdbg.Text & multilanguage("Servicio no inicializado") & vbCrLf
+            Case Else
+                FrmDbg.txtdbg.Text = FrmDbg.txtdbg.Text & multilanguage("Error en actualización, verifique su configuración") & vbCrLf
+        End Select
+        Exit Sub
+upderr:
+        UpdateError = -1
+        FrmDbg.txtdbg.Text = FrmDbg.txtdbg.Text & multilanguage("Error en actualización ") & vbCrLf
     End Sub
 
     Private Sub TimerRLoad_Tick(ByVal sender As Object, ByVal e As System.EventArgs)
@@ -768,6 +954,21 @@ merr:   FrmDbg.txtdbg.Text = FrmDbg.txtdbg.Text & "Error en " & Args.Message.Msg
             End If
         End If
 
+    End Sub
+
+    ' Registro: vigente sólo con número de serie y contraseña, y con la fecha de hoy entre
+    ' fechainicio y fechafinal (dd/MM/yyyy); si no, caduced y el servicio sigue sin registro.
+    Private Sub TimerReg_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles TimerReg.Elapsed
+        Dim FechaI As DateTime, FechaF As DateTime
+        caduced = True
+        If NoSerie <> "" And PassPhrase <> "" Then
+            If DateTime.TryParseExact(fechainicio, "dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, FechaI) And DateTime.TryParseExact(fechafinal, "dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, FechaF) Then
+                caduced = Now < FechaI Or Now > FechaF.AddDays(1)
+            End If
+        End If
+        If caduced And Monitor.IsBusy Then
+            UnLoadMonitor()
+        End If
     End Sub
 
 

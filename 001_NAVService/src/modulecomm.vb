@@ -366,3 +366,57 @@ Module Modulecomm
     End Function
 
 End Module
+
+''' <summary>
+''' The program's socket client: connects to a TCP server, sends text lines, and raises
+''' DatosRecibidos with each line the server answers and Desconectado when the server closes,
+''' both from its own reading thread.
+''' </summary>
+Public Class SocketCliente
+    Public Event DatosRecibidos(ByVal datos As String)
+    Public Event Desconectado()
+    Private cliente As System.Net.Sockets.TcpClient
+    Private lector As System.IO.StreamReader
+
+    ''' <summary>
+    ''' Returns False when no server answers at that address.
+    ''' </summary>
+    Public Function Conectar(ByVal servidor As String, ByVal puerto As Integer) As Boolean
+        Try
+            cliente = New System.Net.Sockets.TcpClient
+            cliente.Connect(servidor, puerto)
+            lector = New System.IO.StreamReader(cliente.GetStream(), System.Text.Encoding.UTF8)
+            Dim hilo As New System.Threading.Thread(AddressOf Leer)
+            hilo.IsBackground = True
+            hilo.Start()
+            Return True
+        Catch ex As System.Net.Sockets.SocketException
+            Return False
+        End Try
+    End Function
+
+    Public Sub Enviar(ByVal datos As String)
+        Dim b() As Byte = System.Text.Encoding.UTF8.GetBytes(datos & vbCrLf)
+        Try
+            cliente.GetStream().Write(b, 0, b.Length)
+        Catch ex As System.IO.IOException
+        End Try
+    End Sub
+
+    Public Sub Cerrar()
+        cliente.Close()
+    End Sub
+
+    Private Sub Leer()
+        Dim linea As String
+        Try
+            linea = lector.ReadLine()
+            Do While linea IsNot Nothing
+                RaiseEvent DatosRecibidos(linea)
+                linea = lector.ReadLine()
+            Loop
+        Catch ex As System.Exception
+        End Try
+        RaiseEvent Desconectado()
+    End Sub
+End Class

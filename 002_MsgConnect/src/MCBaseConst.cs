@@ -22,6 +22,8 @@ namespace MsgConnect
 		public const byte WAIT_OBJECT_0 = 0;
 		public const uint WAIT_TIMEOUT = 0x102;
 		public const uint WAIT_FAILED = 0xffffffff;
+		public const int MSEC_TO_TICKS = 10000;		// DateTime ticks are 100 ns
+		public const byte mdtEmpty = (byte) MCBinDataType.bdtConst;	// reply carries no data back
 		public static Thread IntGetCurrentThreadID()
 		{
 			Thread Result;

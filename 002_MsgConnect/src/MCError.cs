@@ -132,4 +132,27 @@ namespace MsgConnect
 
 		#endregion
 	}
+
+	// codes thrown by MCMessenger, mapped onto the MCError codes above
+	public enum MCErrorCode
+	{
+		ERR_INVALIDTHREADSINK = MCError.WrongReceiverThread,
+		ERR_UNAVAILABLEBYPROTOCOL = MCError.BadTransport,
+		ERR_INVALIDMSGRECIPIENT = MCError.BadDestinationName,
+		ERR_TRANSPORTDISABLED = MCError.TransportInactive
+	}
+
+	public enum MCNetErrorCode
+	{
+		MCC_ERR_MSGTIMEOUT = MCError.TransportTimeout
+	}
+
+	// results of MCStdSocket calls; any other non-zero result is a socket error code
+	public enum MCGenErrors
+	{
+		MCERR_OK = 0,
+		MCERR_SOCKCREATEFAILED = MCError.NotASocket,
+		MCERR_WRONGSKTSTATE = MCError.WrongSocketState,
+		MCERR_HOSTRESOLVFAILED = MCError.InvalidAddress
+	}
 }

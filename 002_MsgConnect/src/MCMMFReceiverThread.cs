@@ -55,7 +55,7 @@ namespace MsgConnect
 				// Initialize the security attributes object
 				pSec = new SecurityAttributes();
 				pSec.nLength=12;
-				pSec.lpSecurityDescriptor = pDesc;
+				pSec.lpSecurityDescriptor = (IntPtr) pDesc;
 				pSec.bInheritHandle = true;
 			}
 			else
@@ -122,14 +122,25 @@ namespace MsgConnect
 
 		~MCMMFReceiverThread()
 		{
+			Close();
+		}
+
+		/// <summary>
+		/// Frees the MMF and its named objects, so that the MessengerName can be taken again.
+		/// </summary>
+		public void Close()
+		{
+			if (FMMFFreeMutex == null) return;
+			GC.SuppressFinalize(this);
 			ThreadObj = null;
 
-			SysUtils.CloseHandle(FMapping);
+			if (FMapping != IntPtr.Zero) SysUtils.CloseHandle(FMapping);
 			FMMFFreeMutex.Close();
-			FStopEvent.Close();
-			FReceiptEvent.Close();
-			FRequestEvent.Close();
-			FReplyEvent.Close();
+			FStopEvent?.Close();
+			FReceiptEvent?.Close();
+			FRequestEvent?.Close();
+			FReplyEvent?.Close();
+			FMMFFreeMutex = null;
 		}
 
 

@@ -117,7 +117,7 @@ namespace MsgConnect {
 		/// <returns>false if the message wasn't canceled</returns>
 		protected internal override bool WasCancelled(MCMessageInfo Info)
 		{
-			return this.FSenderThread != null && Info.Message.MsgID != this.FSenderThread.FCancelID;
+			return this.FSenderThread != null && Info.Message.MsgID == this.FSenderThread.FCancelID;
 		}
 
 		#endregion Base class event overrides
@@ -231,7 +231,7 @@ namespace MsgConnect {
 				this.FReceiverThread.ThreadObj.Start();
 				this.FSenderThread.ThreadObj.Start();
 			}
-			else 
+			else if (this.FSenderThread != null && this.FReceiverThread != null)
 			{
 				// Send the FStopEvent to the thread to terminate execution.
 				this.FSenderThread.Terminated = true;
@@ -242,6 +242,7 @@ namespace MsgConnect {
 				this.FSenderThread.ThreadObj.Join();
 
 				// destroy them
+				this.FReceiverThread.Close();
 				this.FSenderThread = null;
 				this.FReceiverThread = null;		// GC will dispose of them soon
 				

@@ -713,7 +713,7 @@ namespace MsgConnect
                         {
                             Message.DataSize = Info.Message.DataSize;
                             Message.Data = null;
-                            Message.Data = (byte[]) Info.Message.Data.Clone();
+                            Message.Data = Info.Message.Data == null ? null : (byte[]) Info.Message.Data.Clone();
                         }
                     }
                     finally

@@ -8,21 +8,10 @@ namespace MsgConnect
 
 	public class MCStdSocket: MCSocket
 	{
-		protected internal struct IncomingBuf
-		{
-			internal const int INITIALSIZE = 512;
-			internal byte[] Data;
-			internal int Len;
-		}
-
-		protected internal IncomingBuf FIncomingBuf;
-
 		protected internal IPEndPoint FAddr = null;
 
 		public MCStdSocket()
 		{
-			FIncomingBuf.Data = new byte[512];
-			FIncomingBuf.Len = 0;
 		}
 	
 		public override MCSocket Accept()
@@ -154,14 +143,14 @@ namespace MsgConnect
 			}
 		}
 
-		public override Int32 Connect()
+		public override Int32 SyncConnect()
 		{
 			IPEndPoint RemoteEP = null;
 			IPAddress IPAddr = null;
 
-			base.Connect();
+			base.SyncConnect();
 			
-			if (FSocket_net.Handle == MCSockConst.INVALID_SOCKET && Init(MCSocketType.istStream) != (Int32)MCGenErrors.MCERR_OK)
+			if (FSocket == MCSockConst.INVALID_SOCKET && Init(MCSocketType.istStream) != (Int32)MCGenErrors.MCERR_OK)
 				throw new MCError((Int32)MCGenErrors.MCERR_SOCKCREATEFAILED);
 			if (State != MCSocketState.issInitialized)
 				throw new  MCError((Int32)MCGenErrors.MCERR_WRONGSKTSTATE);
@@ -207,10 +196,17 @@ namespace MsgConnect
 			}
 		}
 
-		public override Int32 Init(MCSocketType MCSocketType)
+		public override Int32 Init(MCSocketType MCSocketType, bool AllocateSocket)
 		{
 			if (State != MCSocketState.issNotASocket)
 				throw new MCError((Int32)MCGenErrors.MCERR_WRONGSKTSTATE);
+
+			if (!AllocateSocket)
+			{
+				// the .NET socket is already assigned (e.g. accepted)
+				FState = MCSocketState.issInitialized;
+				return (Int32)MCGenErrors.MCERR_OK;
+			}
 
 			FState = MCSocketState.issInitializing;
 			try
@@ -279,7 +275,7 @@ namespace MsgConnect
 		}
 
 		// adds specified data to the cache
-		public void ReturnData(byte[] Data, Int32 Offset, Int32 DataLen)
+		public override void ReturnData(byte[] Data, Int32 Offset, Int32 DataLen)
 		{
 			if (FIncomingBuf.Data != null)
 			{
@@ -454,6 +450,94 @@ namespace MsgConnect
 			catch (SocketException Ex)
 			{
 				Sent = 0;
+				return Ex.ErrorCode;
+			}
+		}
+
+		protected override MCSocket CreateAcceptingSocket()
+		{
+			return (MCSocket)Activator.CreateInstance(this.GetType());
+		}
+
+		public override void FinishAsyncConnect()
+		{
+			if (FSocket_net != null && FSocket_net.Connected)
+				FState = MCSocketState.issConnected;
+		}
+
+		// reads from the socket itself, bypassing the cache
+		public override Int32 IntReceive(byte[] Data, Int32 Offset, Int32 DataLen, out Int32 Received)
+		{
+			try
+			{
+				Received = FSocket_net.Receive(Data, Offset, DataLen, SocketFlags.None);
+				return (Int32)MCGenErrors.MCERR_OK;
+			}
+			catch (SocketException Ex)
+			{
+				Received = 0;
+				return Ex.ErrorCode;
+			}
+		}
+
+		public override Int32 IntSend(byte[] Data, Int32 Offset, Int32 DataLen, out Int32 Sent)
+		{
+			try
+			{
+				Sent = FSocket_net.Send(Data, Offset, DataLen, SocketFlags.None);
+				return (Int32)MCGenErrors.MCERR_OK;
+			}
+			catch (SocketException Ex)
+			{
+				Sent = 0;
+				return Ex.ErrorCode;
+			}
+		}
+
+		public override Int32 ReusePort()
+		{
+			try
+			{
+				FSocket_net.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, true);
+				return (Int32)MCGenErrors.MCERR_OK;
+			}
+			catch (SocketException Ex)
+			{
+				return Ex.ErrorCode;
+			}
+		}
+
+		// joins the group on the given local interface (any, if none given)
+		public override Int32 AddToMulticastSrv(string GroupAddress, string BindAddress)
+		{
+			try
+			{
+				IPAddress LocalIP = (BindAddress == null || BindAddress == "") ? IPAddress.Any : IPAddress.Parse(BindAddress);
+				FSocket_net.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.AddMembership,
+					new MulticastOption(IPAddress.Parse(GroupAddress), LocalIP));
+				return (Int32)MCGenErrors.MCERR_OK;
+			}
+			catch (FormatException)
+			{
+				throw new MCError((Int32)MCGenErrors.MCERR_HOSTRESOLVFAILED);
+			}
+			catch (SocketException Ex)
+			{
+				return Ex.ErrorCode;
+			}
+		}
+
+		// sets time-to-live and loopback of the multicast datagrams this socket sends
+		public override Int32 AddToMulticastCli(string BindAddress, byte TTL, bool Loop)
+		{
+			try
+			{
+				FSocket_net.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.MulticastTimeToLive, (int)TTL);
+				FSocket_net.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.MulticastLoopback, Loop);
+				return (Int32)MCGenErrors.MCERR_OK;
+			}
+			catch (SocketException Ex)
+			{
 				return Ex.ErrorCode;
 			}
 		}

@@ -34,7 +34,13 @@ namespace MsgConnect
 	public enum MCBinDataType
 	{
 		bdtConst,
-		bdtVar
+		bdtVar,
+		bdtFixed
+	}
+
+	public enum MCBuiltInSet
+	{
+		seAES = 1
 	}
 
 	public delegate void MCErrorProc(object UserData, ref MCMessage Message, int ErrorCode);

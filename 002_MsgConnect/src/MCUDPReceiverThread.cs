@@ -237,7 +237,7 @@ namespace MsgConnect
                 {
                     DMessenger = AMessenger;
                 }
-                AMessenger = "";
+                AMessenger = DMessenger;
                 StrVal2 = (string)DMessenger.Clone();
                 if (SMessenger.Length > 0)
                 {

@@ -61,8 +61,9 @@ namespace MsgConnect
                 Owner.OutgoingQueue.Remove(Info);
             }
 
-            if ((Info.State == MCMessageState.imsDispatching) && (reason != 0) && (!Info.Intermed))
+            if ((InfoState == MCMessageState.imsDispatching) && (reason != 0) && (!Info.Intermed))
             {
+                Info.MCError = reason;
                 lock (Owner.Messenger)
                 {
                     lock (Owner.Messenger.CompleteQueue)

@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Net;
 
 
@@ -18,6 +19,9 @@ namespace MsgConnect
 		protected MCUDPReceiverThread FReceiverThread;
 		protected MCUDPSenderThread FSenderThread;
 		protected bool FRoutingAllowed;
+		protected bool FReuseServerPort;
+		// "LocalInterface|Group|TTL|Loop" entries joined by the receiver and sender threads
+		protected internal List<string> FMulticastList = new List<string>();
 		public static int CONST_MAX_MSG_SIZE=512;
 
 		public MCUDPTransport()
@@ -121,6 +125,18 @@ namespace MsgConnect
 					this.FTransportMode=value;
 				}
 				
+			}
+		}
+
+		public bool ReuseServerPort
+		{ 
+			get
+			{
+				return this.FReuseServerPort;
+			}
+			set
+			{
+				this.FReuseServerPort=value;
 			}
 		}
 
@@ -375,7 +391,7 @@ namespace MsgConnect
 
 		protected internal override bool WasCancelled (MCMessageInfo Info) 
 		{
-			return this.FSenderThread!=null && !(Info.Message.MsgID == this.FSenderThread.FCancelID);
+			return this.FSenderThread!=null && Info.Message.MsgID == this.FSenderThread.FCancelID;
 		}		
 	}
 }

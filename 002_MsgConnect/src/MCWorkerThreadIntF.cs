@@ -5,6 +5,7 @@ namespace MsgConnect
 {
 	public interface IMCJobQueue
 	{
+		 void PostJob(MCThreadJob Job);
 		 MCThreadJob GetJob();
 		 void Lock();
 		 void Unlock();

@@ -11,10 +11,10 @@ namespace MsgConnect
 	{
 		private int FCompressionLevel;		
 		[DllImport("ZLib.dll")]
-		private static extern int compress2([In, Out] [MarshalAs(UnmanagedType.LPArray, SizeParamIndex=1)] byte[] dest, ref uint destLen, byte[] source, uint sourceLen, int level);
+		private static extern int compress2([In, Out] byte[] dest, ref uint destLen, byte[] source, uint sourceLen, int level);
 
 		[DllImport("ZLib.dll")]
-		private static extern int uncompress([In, Out] [MarshalAs(UnmanagedType.LPArray, SizeParamIndex=1)]byte[] dest, ref uint destLen, byte[] source, uint sourceLen);
+		private static extern int uncompress([In, Out] byte[] dest, ref uint destLen, byte[] source, uint sourceLen);
 
 		public void Compress(string Remote, byte[] InData, int InDataSize, out byte[] OutData, out int OutDataSize, out bool Success) 
 		{
@@ -34,34 +34,43 @@ namespace MsgConnect
 			OutDataSize = (int) Size;
 		}
 
-		public void Decompress(string Remote, byte[] InData, int InDataSize, out byte[] OutData, out int OutDataSize, int TransformID, out bool success) 
+		public void Decompress(string Remote, byte[] InData, int InDataSize, out byte[] OutData, out int OutDataSize, int TransformID, out bool success)
 		{
-			if ((InDataSize == 0) || (InData == null))
+			if (InDataSize == 0 || InData == null)
 			{
 				OutData = InData;
 				OutDataSize = InDataSize;
 				success = false;
-				return;
 			}
-
-			int Res;
-			byte[] Buffer;
-			int Mult = 1;
-			uint UsedBytes;
-
-			do
+			else
 			{
-				//clear the buffer
-				Buffer = null;
-				Buffer = new byte[8192 * Mult];
-				UsedBytes = (uint) Buffer.Length;
-				Res = uncompress(Buffer, ref UsedBytes, InData, (uint) InDataSize);
-				Mult++;
-			} while (Res == -5);
-			OutData = new byte[UsedBytes];
-			Array.Copy(Buffer, 0, OutData, 0, (int) UsedBytes);
-			OutDataSize = (int) UsedBytes;
-			success = true;
+				int result;
+				byte[] OutputBuffer;
+				long Multiplier = 1;
+				uint OutputSize;
+				// deflate cannot expand data by more than 1032:1
+				long MaxOutputSize = Math.Min((long)InDataSize * 1032L + 8192L, 0x7FFFFFC7L);
+				do 
+				{
+					OutputBuffer = null;
+					long BufferSize = Math.Min(8192L * Multiplier, MaxOutputSize);
+					OutputBuffer = new Byte[BufferSize];
+					OutputSize = (uint)OutputBuffer.Length;
+					result = uncompress(OutputBuffer, ref OutputSize, InData, (uint)InDataSize);
+					Multiplier *= 2;
+				} while (result == -5 && OutputBuffer.Length < MaxOutputSize);
+				if (result == -5)
+				{
+					OutData = InData;
+					OutDataSize = InDataSize;
+					success = false;
+					return;
+				}
+				OutData = new Byte[OutputSize];
+				Array.Copy(OutputBuffer, 0, OutData, 0, (int)OutputSize);
+				OutDataSize = (int)OutputSize;
+				success = true;
+			}
 		}
 
 		public int GetID() 

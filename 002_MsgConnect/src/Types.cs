@@ -5,6 +5,21 @@ namespace MsgConnect
 {
     // cross-platform types
 
+    // SECURITY_DESCRIPTOR_CONTROL, a WORD
+    [Flags]
+    public enum SecurityDescriptorControlFlags : ushort
+    {
+    }
+
+    // passed by ref to CreateSemaphore/CreateEvent/CreateFileMapping; null gives default security
+    [StructLayout(LayoutKind.Sequential)]
+    public class SecurityAttributes
+    {
+        public int nLength;
+        public IntPtr lpSecurityDescriptor;
+        public bool bInheritHandle;
+    }
+
     public struct SECURITY_DESCRIPTOR
     {
         private byte Revision;

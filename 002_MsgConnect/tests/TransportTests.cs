@@ -1,0 +1,164 @@
+// Issue 3: the MMF (between two processes), UDP (127.0.0.1) and LOCAL transports and the
+// transformers run under Mono on the native stand-ins in stubs/, used unlicensed.
+using System;
+using System.Diagnostics;
+using System.IO;
+using System.Net;
+using System.Net.Sockets;
+using System.Text;
+using System.Threading;
+using MsgConnect;
+using Xunit;
+
+public class TransportTests
+{
+    static readonly string Session = @"Session\1\";
+
+    // Replies with Result = MsgCode + Param1 + Param2 and the data reversed.
+    static void Reverse(object s, MCHandleMessageEventArgs e)
+    {
+        var m = e.Message;
+        m.Result = m.MsgCode + m.Param1 + m.Param2;
+        if (m.Data != null) { m.Data = (byte[])m.Data.Clone(); Array.Reverse(m.Data); }
+        e.Handled = true;
+    }
+
+    static byte[] Reversed(byte[] b) { b = (byte[])b.Clone(); Array.Reverse(b); return b; }
+
+    static byte[] Text(int size)
+    {
+        var sb = new StringBuilder();
+        for (int i = 0; sb.Length < size; i++) sb.Append("line " + i + " of the message; ");
+        return Encoding.ASCII.GetBytes(sb.ToString(0, size));
+    }
+
+    static MCMessenger Join(MCBaseTransport t, bool serve)
+    {
+        var m = new MCMessenger();
+        t.Messenger = m;
+        t.Active = true;
+        if (serve)
+        {
+            var q = new MCQueue { QueueName = "q", Messenger = m };
+            q.OnUnhandledMessage += Reverse;
+            new Thread(() => { while (t.Messenger != null) { m.WaitMessageEx(50); m.DispatchMessages(); } }) { IsBackground = true }.Start();
+        }
+        return m;
+    }
+
+    static int Send(MCMessenger m, string to, int code, ref byte[] data)
+    {
+        var msg = MCMessenger.CreateMessageFromBinary(code, 1, 2, data, true);
+        int r = m.SendMessage(to, ref msg, null);
+        data = msg.Data;
+        return r;
+    }
+
+    [Fact]
+    public void Mmf_BetweenTwoProcesses_SendPostLargeAndErrors()
+    {
+        string peerName = Session + "TransportTestsPeer";
+        string dir = Path.GetDirectoryName(typeof(TransportTests).Assembly.Location);
+        var peer = Process.Start(new ProcessStartInfo("mono", "\"" + Path.Combine(dir, "MmfPeer.exe") + "\" \"" + peerName + "\"")
+            { UseShellExecute = false, RedirectStandardInput = true, RedirectStandardOutput = true });
+        var t = new MCMMFTransport { MessengerName = Session + "TransportTests" };
+        try
+        {
+            Assert.Equal("ready", peer.StandardOutput.ReadLine());
+            var m = Join(t, false);
+            m.MaxTimeout = 10000;
+            string to = "MMF:" + peerName + "|q";
+
+            byte[] data = Encoding.ASCII.GetBytes("hello");
+            Assert.Equal(10, Send(m, to, 7, ref data));
+            Assert.Equal("olleh", Encoding.ASCII.GetString(data));
+
+            m.PostMessage(to, MCMessenger.CreateMessageFromText(2, 0, 0, "posted", Encoding.ASCII, true), null);
+            data = new byte[1];
+            Assert.Equal(1, Send(m, to, 3, ref data));
+            Assert.Equal("posted", Encoding.ASCII.GetString(data));
+
+            byte[] big = Text(20000);                                   // five 4 KB blocks
+            data = big;
+            Assert.Equal(11, Send(m, to, 8, ref data));
+            Assert.Equal(Reversed(big), data);
+
+            var e = Assert.Throws<MCError>(() => { byte[] d = new byte[1]; Send(m, "MMF:" + Session + "NoSuchMessenger|q", 1, ref d); });
+            Assert.Equal(MCError.GenTransportFailure, e.ErrorCode);
+
+            var twin = new MCMMFTransport { MessengerName = peerName, Messenger = new MCMessenger() };
+            Assert.Equal(MCError.MMFCreationFailed, Assert.Throws<MCError>(() => twin.Active = true).ErrorCode);
+        }
+        finally
+        {
+            peer.StandardInput.Close();
+            Assert.True(peer.WaitForExit(10000), "peer did not end");
+            t.Active = false;
+        }
+    }
+
+    static MCBaseTransport NewTransport(string kind)
+    {
+        if (kind == "LOCAL") return new MCDirectTransport();
+        var s = new UdpClient(new IPEndPoint(IPAddress.Loopback, 0));
+        int port = ((IPEndPoint)s.Client.LocalEndPoint).Port;
+        s.Close();
+        return new MCUDPTransport { MessengerAddress = "127.0.0.1", MessengerPort = port };
+    }
+
+    static string Address(MCBaseTransport t) => t is MCUDPTransport u
+        ? "UDP:127.0.0.1:" + u.MessengerPort + "|q"
+        : "LOCAL:" + ((MCDirectTransport)t).TransportID + "|q";
+
+    [Theory]
+    [InlineData("LOCAL", false)]
+    [InlineData("LOCAL", true)]
+    [InlineData("UDP", false)]
+    [InlineData("UDP", true)]
+    public void LocalAndUdp_WithZLibAesAndSealing(string kind, bool crc32)
+    {
+        var server = NewTransport(kind);
+        var client = NewTransport(kind);
+        foreach (var t in new[] { server, client })
+        {
+            var aes = new MCAESEncryption();
+            aes.SetKey("", Encoding.ASCII.GetBytes("0123456789abcdef"));
+            t.Compressor = new MCZLibCompression { CompressionLevel = 9 };
+            t.Encryptor = aes;
+            t.Sealer = crc32 ? (MCBaseSealing)new MCCRC32Sealing() : new MCAdlerSealing();
+        }
+        try
+        {
+            Join(server, true);
+            var m = Join(client, false);
+            m.MaxTimeout = 10000;
+            byte[] text = Encoding.ASCII.GetBytes(new string('z', 3000)), data = text;   // UDP carries 512 bytes: compressed only
+            Assert.Equal(12, Send(m, Address(server), 9, ref data));
+            Assert.Equal(Reversed(text), data);
+        }
+        finally
+        {
+            server.Active = client.Active = false;
+            server.Messenger = null;
+        }
+    }
+
+    [Fact]
+    public void Errors_LocalToMissingTransport_UdpPacketTooLarge()
+    {
+        var local = new MCDirectTransport();
+        var m = Join(local, false);
+        var e = Assert.Throws<MCError>(() => { byte[] d = new byte[1]; Send(m, "LOCAL:987654|q", 1, ref d); });
+        Assert.Equal(MCError.BadDestinationName, e.ErrorCode);
+        local.Active = false;
+
+        var server = NewTransport("UDP");
+        var client = NewTransport("UDP");
+        Join(server, true);
+        m = Join(client, false);
+        e = Assert.Throws<MCError>(() => { byte[] d = new byte[600]; Send(m, Address(server), 1, ref d); });
+        Assert.Equal(MCError.PacketTooLarge, e.ErrorCode);
+        server.Active = client.Active = false;
+        server.Messenger = null;
+    }
+}
