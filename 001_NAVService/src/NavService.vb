@@ -725,7 +725,6 @@ merr:   FrmDbg.txtdbg.Text = FrmDbg.txtdbg.Text & "Error en " & Args.Message.Msg
     End Sub
 
     Private Function IsInQuarantineFolder(ByVal filePath As String) As Boolean
-        If CStr(QuarenteneFolder) = "" Or filePath = "" Then Return False
         Dim baseDir As String = System.IO.Path.GetFullPath(System.IO.Path.Combine(My.Application.Info.DirectoryPath, CStr(QuarenteneFolder)))
         If Not baseDir.EndsWith(System.IO.Path.DirectorySeparatorChar.ToString()) Then
             baseDir = baseDir & System.IO.Path.DirectorySeparatorChar
