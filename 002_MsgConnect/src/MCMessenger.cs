@@ -603,7 +603,7 @@ namespace MsgConnect
 			FireProc = false;
 
 			Info = new MCMessageInfo(ref Message);
-            Info.OrigID = 0;
+            Info.OrigID = GetOrigID();
             Info.ReplyFlag = new AutoResetEvent(false);
             Info.IsSendMsg = true;
 

@@ -94,6 +94,10 @@ public class MessengerJobsTests
             client.M.MaxTimeout = 200;
             var err = Assert.Throws<MCError>(() => { var m = Msg(9); client.M.SendMessage(server.Addr, ref m, null); });
             Assert.Equal(MCError.TransportTimeout, err.ErrorCode);
+            // The late replies to the two timed-out messages (12) are dropped, not taken as this one's.
+            client.M.MaxTimeout = 5000;
+            var after = Msg(7);
+            Assert.Equal(10, client.M.SendMessage(server.Addr, ref after, null));
         }
     }
 
