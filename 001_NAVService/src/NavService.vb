@@ -80,7 +80,6 @@ Partial Public Class NavService
             UnLoadMonitor()
         End If
         Unloadengines()
-        Transport.Active = False
         exitcom = False
     End Sub
     Private Sub BackgroundDebug_DoWork(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles BackgroundDebug.DoWork
@@ -92,6 +91,7 @@ Partial Public Class NavService
             Messenger.DispatchMessages()
             Sleep(50)
         Loop While exitcom
+        Transport.Active = False
     End Sub
 
     Private Sub Monitor_DoWork(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles Monitor.DoWork
@@ -879,7 +879,7 @@ merr:   FrmDbg.txtdbg.Text = FrmDbg.txtdbg.Text & "Error en " & Args.Message.Msg
             Exit Sub
         End If
         FrmDbg.txtdbg.Text = FrmDbg.txtdbg.Text & multilanguage("Buscando actualizaciones") & vbCrLf
-        res = UpdateA(CStr(UpdateFrom), CStr(OtherLocation))
+        res = UpdateA(UpdateFrom & "", OtherLocation & "")
         UpdateError = res
         Select Case res
             Case 0

@@ -44,6 +44,7 @@ Public Class CommandFixture
 
     Private Sub [Stop]()
         GetType(NavService).GetMethod("OnStop", System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance).Invoke(Svc, Nothing)
+        WaitFor("ComDipatch")
     End Sub
 
     Public Sub Restart()
@@ -122,6 +123,9 @@ Public Class CommandTests
         Assert.Equal(-1, F.Send(8, 0, 0, "").Result)
         Assert.Equal(0, F.Send(10, 1, 0, "").Result)
         Assert.Equal(0, F.Send(22, 0, 0, "").Result)
+        ' Message 2 stops protection; its answer still reaches the GUI.
+        Assert.Equal("Stoped", F.Reply(F.Send(2, 0, 0, "")))
+        F.Restart()
     End Sub
 
     <Fact>
@@ -205,13 +209,17 @@ Public Class CommandTests
 
     <Fact>
     Public Sub UpdateInstallsDefinitionsFromAFolderAndNotFromAMissingOne()
+        Dim Gral = GetType(NavService).Assembly.GetType("NAVService.ModuleGral")
         Dim Defs = "DATE 203001020304" & vbLf & "EICAR-Test-File 1 " & EicarHex & vbLf & "Prueba 24 4E415654455354" & vbLf
         F.EngineUp()
         F.NewFile("upd/monitor.def", System.Text.Encoding.ASCII.GetBytes(Defs))
         F.NewFile("orig/monitor.def", System.IO.File.ReadAllBytes(F.Dir & "/monitor.def"))
-        F.Send(18, 0, 0, "UpdateFrom=" & F.Work & "/upd|OtherLocation=")
+        ' As on a fresh install, with no NSF.cnf: OtherLocation was never set.
+        Gral.GetField("OtherLocation").SetValue(Nothing, Nothing)
+        F.Send(18, 0, 0, "UpdateFrom=" & F.Work & "/upd")
         F.Send(3, 0, 0, "")
         F.WaitFor("UpdateComm")
+        Assert.Equal(0, Gral.GetField("UpdateError").GetValue(Nothing))
         Assert.Equal("2|0", F.Reply(F.Send(4, 0, 0, "")))
         Assert.Equal("2030/01/02 03:04|0", F.Reply(F.Send(5, 0, 0, "")))
         F.Send(18, 0, 0, "UpdateFrom=" & F.Work & "/none")

@@ -61,12 +61,12 @@ Public Class ServiceStartTests
             CallProtected(Svc, "OnStop")
         End Try
 
-        Assert.False(Svc.Transport.Active)
         Do While Dispatching(Svc) And Waited < 5000
             Threading.Thread.Sleep(50)
             Waited = Waited + 50
         Loop
         Assert.False(Dispatching(Svc))
+        Assert.False(Svc.Transport.Active)
 
         ' The name is free again: another transport can take it.
         Again.MessengerName = ServiceName
