@@ -31,8 +31,14 @@ Module NavClient
         Transport.Active = True
 
         Msg = MCMessenger.CreateMessageFromText(CInt(args(0)), If(args.Length > 1, CInt(args(1)), 0), If(args.Length > 2, CInt(args(2)), 0), If(args.Length > 3, args(3), ""), System.Text.Encoding.Unicode, True)
-        Replied = Messenger.SendMessageTimeout("MMF:Session\" & SID & "\PELDEVIOService|PELDEVIOServiceQueue", Msg, 30000, False, Nothing, Res)
-        Transport.Active = False
+        Try
+            Replied = Messenger.SendMessageTimeout("MMF:Session\" & SID & "\PELDEVIOService|PELDEVIOServiceQueue", Msg, 30000, False, Nothing, Res)
+        Catch ex As MCError
+            Console.WriteLine("MCError " & ex.ErrorCode & ": " & ex.Message)
+            Return 1
+        Finally
+            Transport.Active = False
+        End Try
         If Not Replied Then
             Console.WriteLine("No reply from the service")
             Return 1
