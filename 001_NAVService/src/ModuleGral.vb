@@ -149,6 +149,7 @@ Module ModuleGral
     Public ActivPort As Integer = 8370
     Declare Function OpenProcess Lib "kernel32" (ByVal dwDesiredAccess As Integer, ByVal bInheritHandle As Integer, ByVal dwProcessId As Integer) As Integer
     Declare Function GetExitCodeProcess Lib "kernel32" (ByVal hProcess As Integer, ByRef lpExitCode As Integer) As Integer
+    Declare Function CloseHandle Lib "kernel32" (ByVal hObject As Integer) As Integer
     ''' <summary>
     ''' GetExitCodeProcess reports this value as the exit code while the process is still running. A
     ''' handle opened with PROCESS_QUERY_INFORMATION is enough to make that query.

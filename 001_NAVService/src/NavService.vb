@@ -199,6 +199,7 @@ loadcnfc:
             retval = GetExitCodeProcess(hProcess, exitcode)
             Sleep(100)
         Loop While exitcode = &H103   'Process is still running
+        CloseHandle(hProcess)
 
     End Sub
 
@@ -564,7 +565,7 @@ loadcnfc:
                 Pount = strdata.IndexOf(">")
 
                 If Pount > 0 Then
-                    Delim = Left(strdata, Pount - 1)
+                    Delim = Left(strdata, Pount)
                     Pount = 1
                 Else
                     Delim = strdata
@@ -585,7 +586,7 @@ loadcnfc:
                             scan.scanStatus = -1
                         End If
                         If Pount = 0 Then
-                            If scan.scanStatus <> 8 Then
+                            If scan.scanStatus <> 8 And scan.alertas > 0 Then
                                 alertpath = Replace(StrConvert(Delim), vbNullChar, "")
                                 If My.Computer.FileSystem.FileExists(alertpath) Then
                                     ultradelete(alertpath)
@@ -619,7 +620,7 @@ loadcnfc:
                         If ActMonitor = 1 And Not caduced Then
                             FrmDbg.txtdbg.Text = FrmDbg.txtdbg.Text & "Monitor Reinicializado" & vbCrLf
                             LoadZone()
-                            Monitor.RunWorkerAsync()
+                            If Not Monitor.IsBusy Then Monitor.RunWorkerAsync()
                         End If
                     End If
                 End If
@@ -940,7 +941,7 @@ upderr:
             If DateDiff(DateInterval.Hour, PatchDate, Now) > 12 Then
                 FrmDbg.txtdbg.Text = FrmDbg.txtdbg.Text & "Patchme Internet" & vbCrLf
                 Patch = FreeFile()
-                LastPatch = Format(Now, "dd/MM/yyyy hh:mm")
+                LastPatch = Format(Now, "dd/MM/yyyy HH:mm")
                 FileOpen(Patch, My.Application.Info.DirectoryPath & "\PatchMe.log", OpenMode.Output)
                 Print(Patch, LastPatch)
 

@@ -36,13 +36,13 @@ Module Modulecomm
     ''' reports; dwCurrentState is the value that e_ServiceState describes.
     ''' </summary>
     Private Structure SERVICE_STATUS
-        Dim dwServiceType As Long
-        Dim dwCurrentState As Long
-        Dim dwControlsAccepted As Long
-        Dim dwWin32ExitCode As Long
-        Dim dwServiceSpecificExitCode As Long
-        Dim dwCheckPoint As Long
-        Dim dwWaitHint As Long
+        Dim dwServiceType As Integer
+        Dim dwCurrentState As Integer
+        Dim dwControlsAccepted As Integer
+        Dim dwWin32ExitCode As Integer
+        Dim dwServiceSpecificExitCode As Integer
+        Dim dwCheckPoint As Integer
+        Dim dwWaitHint As Integer
     End Structure
 
     ''' <summary>
@@ -78,22 +78,22 @@ Module Modulecomm
     ''' </summary>
     Private Declare Function OpenSCManager Lib "advapi32.dll" Alias _
         "OpenSCManagerA" (ByVal lpMachineName As String, ByVal lpDatabaseName As _
-    String, ByVal dwDesiredAccess As Long) As Long
+    String, ByVal dwDesiredAccess As Integer) As IntPtr
     ''' <summary>
     ''' Windows reports the state in the SERVICE_STATUS layout declared above; a zero return means
     ''' the query failed.
     ''' </summary>
     Private Declare Function QueryServiceStatus Lib "advapi32.dll" (ByVal hService As _
-        Long, ByVal lpServiceStatus As SERVICE_STATUS) As Long
+        IntPtr, ByRef lpServiceStatus As SERVICE_STATUS) As Integer
     Public Declare Function CloseServiceHandle Lib "advapi32.dll" (ByVal _
-        hSCObject As Long) As Long
+        hSCObject As IntPtr) As Integer
     ''' <summary>
     ''' Needs a handle from OpenSCManager, and the handle it returns must also be passed to
     ''' CloseServiceHandle when done.
     ''' </summary>
     Public Declare Function OpenService Lib "advapi32.dll" Alias "OpenServiceA" _
-    (ByVal hSCManager As Long, ByVal lpServiceName As String, ByVal dwDesiredAccess As _
-    Long) As Long
+    (ByVal hSCManager As IntPtr, ByVal lpServiceName As String, ByVal dwDesiredAccess As _
+    Integer) As IntPtr
 
     Declare Function GetCurrentProcessId Lib "kernel32" () As Integer
     ''' <summary>
@@ -142,11 +142,9 @@ Module Modulecomm
                         strres = "Extracting files"
                     End If
 
-                ' The English result has no trailing space, unlike the key, so text appended to it
-                ' will sit directly after the colon.
                 Case "Implementando : "
                     If idioma = 1 Then
-                        strres = "Implementing :"
+                        strres = "Implementing : "
                     End If
 
                 Case "Borrando temporales"
@@ -341,10 +339,10 @@ Module Modulecomm
                         strres = "Activation "
                     End If
 
-                ' The leading space belongs to the key, while the English text has none.
+                ' The leading space belongs to the key and to the English text alike.
                 Case " hecha corectamente!"
                     If idioma = 1 Then
-                        strres = "done correctly!"
+                        strres = " done correctly!"
                     End If
 
                 ' Empty input gives an empty result for every idioma value, because strres already

@@ -115,6 +115,21 @@ Public Class CommandTests
     End Sub
 
     <Fact>
+    Public Sub QuickScanDeletesOnlyAFileTheEngineDetects()
+        F.EngineUp()
+        Dim Eicar = F.NewFile("scan/eicar.com", Bytes(EicarHex)), Clean = F.NewFile("scan/clean.txt", {1})
+        Assert.Equal(2000, F.Send(6, 0, 2, Eicar).Result)
+        Assert.False(System.IO.File.Exists(Eicar))
+        Assert.Equal(0, F.Send(6, 0, 2, Clean).Result)
+        ' The object after ">" lies inside the file: the whole file name is scanned.
+        Assert.Equal(0, F.Send(6, 0, 1, Clean & ">inner").Result)
+        F.Send(9, 0, 0, "")
+        Assert.Equal(-1, F.Send(6, 0, 3, Clean).Result)
+        Assert.True(System.IO.File.Exists(Clean))
+        F.EngineUp()
+    End Sub
+
+    <Fact>
     Public Sub EngineStopsAndOnlyAReloadStartsItWhileUnregistered()
         F.EngineUp()
         F.Send(9, 0, 0, "")
