@@ -127,7 +127,14 @@ namespace MsgConnect
                     }
                     if (ReadSockets.Contains(FRecvSocket.Socket))
                     {
-                        if (!ReceiveMessage()) retryMessage = true;
+                        try
+                        {
+                            if (!ReceiveMessage()) retryMessage = true;
+                        }
+                        catch
+                        {
+                            // a datagram that cannot be read is dropped like other bad packets, and receiving goes on
+                        }
                     }
                 }
                 catch
@@ -191,6 +198,7 @@ namespace MsgConnect
                 byte[] clientbuff = null;
                 Header = ReadHeader(rstream);
                 i = reader.ReadInt32();
+                if (i > rstream.Length - rstream.Position) return true;
                 if (i > 0)
                 {
                     clientbuff = new byte[i];
@@ -203,10 +211,13 @@ namespace MsgConnect
                             BinaryReader br2 = new BinaryReader(new System.IO.MemoryStream(clientbuff, index + 1, clientbuff.Length - index - 1));
                             SCmdID = br2.ReadByte();
                             int j = br2.ReadInt32();
+                            if (j > br2.BaseStream.Length - br2.BaseStream.Position) return true;
                             RecvPath = System.Text.Encoding.ASCII.GetString(br2.ReadBytes(j), 0, j);
                             j = br2.ReadInt32();
+                            if (j > br2.BaseStream.Length - br2.BaseStream.Position) return true;
                             SMessenger = System.Text.Encoding.ASCII.GetString(br2.ReadBytes(j), 0, j);
                             j = br2.ReadInt32();
+                            if (j > br2.BaseStream.Length - br2.BaseStream.Position) return true;
                             DQueue = System.Text.Encoding.ASCII.GetString(br2.ReadBytes(j), 0, j);
                             break;
                         }
@@ -254,12 +265,12 @@ namespace MsgConnect
                 {
                     if (!IsTransformerOK(ref Header))
                     {
-                        return result;
+                        return true;
                     }
                 }
                 if ((SMessenger.Length > 0) && (!Owner.RoutingAllowed))
                 {
-                    return result;
+                    return true;
                 }
                 if (rstream.Position < rstream.Length)
                 {
@@ -324,7 +335,7 @@ namespace MsgConnect
                                             }
                                         }
                                         AInfo = null;
-                                        return result;
+                                        return true;
                                     }
                                     if (AInfo.Message.DataSize > 0)
                                     {

@@ -143,6 +143,51 @@ public class TransportTests
         }
     }
 
+    // A raw datagram: ints, single bytes and ASCII text in a row; the size field (offset 4) is filled in.
+    static byte[] Datagram(params object[] parts)
+    {
+        var ms = new MemoryStream();
+        var w = new BinaryWriter(ms);
+        foreach (var p in parts)
+            if (p is int n) w.Write(n); else if (p is byte b) w.Write(b); else w.Write(Encoding.ASCII.GetBytes((string)p));
+        byte[] d = ms.ToArray();
+        BitConverter.GetBytes(d.Length).CopyTo(d, 4);
+        return d;
+    }
+
+    [Fact]
+    public void Udp_BadDatagramsAreDropped()
+    {
+        var server = (MCUDPTransport)NewTransport("UDP");
+        var client = NewTransport("UDP");
+        const int sig = 1346652485;
+        try
+        {
+            Join(server, true);
+            server.RoutingAllowed = false;
+            var m = Join(client, false);
+            m.MaxTimeout = 3000;
+            // cut inside the header; sender block longer than the datagram; path longer than its block;
+            // unknown compressor; routed while routing is off
+            using (var raw = new UdpClient())
+                foreach (var d in new[] {
+                    Datagram(sig, 0, 0),
+                    Datagram(sig, 0, 0, 0, 0, 1000, "127.0.0.1:1"),
+                    Datagram(sig, 0, 0, 0, 0, 19, "127.0.0.1:1", (byte)0, (byte)0, 100, "ab"),
+                    Datagram(sig, 0, 77, 0, 0, 26, "127.0.0.1:1", (byte)0, (byte)0, 0, 0, 1, "q", "data"),
+                    Datagram(sig, 0, 0, 0, 0, 41, "127.0.0.1:1", (byte)0, (byte)0, 0, 15, "UDP:127.0.0.1:1", 1, "q", "data") })
+                    raw.Send(d, d.Length, "127.0.0.1", server.MessengerPort);
+            byte[] data = Encoding.ASCII.GetBytes("still here");
+            Assert.Equal(4, Send(m, Address(server), 1, ref data));
+            Assert.Equal("ereh llits", Encoding.ASCII.GetString(data));
+        }
+        finally
+        {
+            server.Active = client.Active = false;
+            server.Messenger = null;
+        }
+    }
+
     [Fact]
     public void Errors_LocalToMissingTransport_UdpPacketTooLarge()
     {
