@@ -253,6 +253,10 @@ namespace MsgConnect
 
 			lock(this)
 			{
+				if(this.FSenderThread==null)
+				{
+					throw new MCError(MCError.TransportInactive); // server mode or inactive: nothing would send it
+				}
 				InsertInfoIntoQueueWithPriorities(this.OutgoingQueue,Info,false);
 				this.FSenderThread.KickThread();
 			}

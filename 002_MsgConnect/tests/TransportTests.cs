@@ -156,7 +156,7 @@ public class TransportTests
     }
 
     [Fact]
-    public void Udp_BadDatagramsAreDropped()
+    public void Udp_BadDatagramsAreDropped_And_ServerModeRefusesToSend()
     {
         var server = (MCUDPTransport)NewTransport("UDP");
         var client = NewTransport("UDP");
@@ -180,6 +180,14 @@ public class TransportTests
             byte[] data = Encoding.ASCII.GetBytes("still here");
             Assert.Equal(4, Send(m, Address(server), 1, ref data));
             Assert.Equal("ereh llits", Encoding.ASCII.GetString(data));
+
+            var lone = (MCUDPTransport)NewTransport("UDP");
+            lone.TransportMode = MCInetTransportMode.stmServer;          // receives only: no sender thread
+            var lm = Join(lone, false);
+            var e = Assert.Throws<MCError>(() => lm.PostMessage(Address(server), MCMessenger.CreateMessageFromText(1, 0, 0, "x", Encoding.ASCII, true), null));
+            Assert.Equal(MCError.TransportInactive, e.ErrorCode);
+            Assert.Equal(0, lone.GetOutgoingMessagesCount());
+            lone.Active = false;
         }
         finally
         {
