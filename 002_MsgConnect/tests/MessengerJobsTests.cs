@@ -256,4 +256,46 @@ public class MessengerJobsTests
         }
         finally { File.Delete(path); }
     }
+
+    [Fact]
+    public void DataTree_LoadsMultiStringsAndTrailingComments()
+    {
+        string path = Path.GetTempFileName();
+        try
+        {
+            // An empty item of a multi-string survives a binary save and load.
+            var t = new DataTree();
+            t.SetPath(path); t.SetBinaryMode(true);
+            Assert.True(t.WriteMultiString("\\K", "M", new System.Collections.ArrayList { new byte[0], Encoding.ASCII.GetBytes("b") }));
+            Assert.True(t.Save());
+            var u = new DataTree();
+            u.SetPath(path); u.SetBinaryMode(true);
+            Assert.True(u.Load());
+            var m = new System.Collections.ArrayList();
+            Assert.True(u.ReadMultiString("\\K", "M", m));
+            Assert.Equal(new[] { "", "b" }, new[] { Encoding.ASCII.GetString((byte[])m[0]), Encoding.ASCII.GetString((byte[])m[1]) });
+
+            // A multi-wide-string loaded over a value that once was one and now holds another type.
+            var w = new DataTree();
+            w.SetBinaryMode(true);
+            Assert.True(w.WriteMultiWideString("\\K", "W", new System.Collections.ArrayList { "x" }));
+            using (var f = File.Create(path)) w.SaveToStream(f);
+            Assert.True(w.WriteInteger("\\K", "W", 1));
+            using (var f = File.OpenRead(path)) w.LoadKeyFromStream(new BinaryReader(f), "\\");
+            var l = new System.Collections.ArrayList();
+            Assert.True(w.ReadMultiWideString("\\K", "W", l));
+            Assert.Equal(new object[] { "x" }, l.ToArray());
+
+            // A comment after a value is not part of the value.
+            File.WriteAllText(path, "[K]\nPort=5 ;port\nHost=box;name\n");
+            var c = new DataTree();
+            c.SetPath(path);
+            Assert.True(c.Load());
+            int port = 0; string host = null;
+            Assert.True(c.ReadInteger("\\K", "Port", 0, ref port));
+            Assert.True(c.ReadWideString("\\K", "Host", "", ref host));
+            Assert.Equal(new object[] { 5, "box" }, new object[] { port, host });
+        }
+        finally { File.Delete(path); }
+    }
 }

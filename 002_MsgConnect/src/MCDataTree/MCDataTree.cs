@@ -720,14 +720,14 @@ namespace MCDataTree {
                         if (Entry.ValueData.MStrValue != null) Entry.ValueData.MStrValue = new ArrayList();
 
                         while (les > 0) {
-                            byte[] l = this.ReadAnsiString(R, -1);
+                            byte[] l = this.ReadAnsiString(R, -1) ?? new byte[0];
                             Entry.ValueData.MStrValue.Add(l);
                             les -= 4 + l.Length;
                         }
                         break;
 
                     case 8:
-                        if (Entry.ValueData.MWideStrValue != null) Entry.ValueData.MWideStrValue = new ArrayList();
+                        Entry.ValueData.MWideStrValue = new ArrayList();
 
                         while (les > 0) {
                             STS = this.ReadWideString(R, -1);
@@ -1013,7 +1013,7 @@ namespace MCDataTree {
 
             if (S[i] == '\"')  inString = true;
 
-            if ((this.FComment != "") && (this.FComment == MCDataTree.Substring(S,i, i + this.FComment.Length - 1))) break;
+            if ((this.FComment != "") && (this.FComment == MCDataTree.Substring(S,i, this.FComment.Length))) break;
 
             if ((S[i] == this.FDivChar) && (!valPart)) {
                 valPart = true;
