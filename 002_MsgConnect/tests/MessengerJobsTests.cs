@@ -298,4 +298,33 @@ public class MessengerJobsTests
         }
         finally { File.Delete(path); }
     }
+
+    [Fact]
+    public void DataTree_KeyPaths()
+    {
+        var t = new DataTree();
+        Assert.True(t.OpenKey("\\A\\B", true));
+        Assert.Equal("\\A\\B", t.GetCurrentKey());
+        Assert.Equal(new[] { "\\A\\B\\C", "\\A\\B\\C", "\\X\\Y", "\\A\\B", "Y", "\\X" },
+            new[] { t.FullKey("C"), t.FullKey("C\\"), t.FullKey("\\X\\Y"), t.FullKey(""), t.OwnKey("\\X\\Y"), t.ParentKey("\\X\\Y") });
+
+        // Deleting the current key leaves its parent current.
+        Assert.True(t.Delete("\\A\\B", ""));
+        Assert.True(t.WriteInteger("\\A\\B", "v", 1));
+        Assert.True(t.ValueExists("\\A\\B", "v"));
+        Assert.False(t.ValueExists("\\A", "v"));
+
+        // A key renamed onto a sibling's name is refused, wherever the current key is.
+        Assert.True(t.OpenKey("\\A\\C", true));
+        Assert.True(t.OpenKey("\\X", true));
+        Assert.False(t.RenameKey("\\A\\B", "C"));
+        Assert.True(t.OpenKey("\\", false));
+        Assert.True(t.RenameKey("A", "Z"));
+        Assert.True(t.KeyExists("\\Z\\B"));
+
+        // A new delimiter at the root makes the root the new delimiter.
+        t.SetDelimiter('/');
+        Assert.Equal("/", t.GetCurrentKey());
+        Assert.Equal("/Q", t.FullKey("Q"));
+    }
 }

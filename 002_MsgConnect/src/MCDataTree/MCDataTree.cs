@@ -1191,15 +1191,15 @@ namespace MCDataTree {
     */
     public string FullKey(string Key)
     {
-     string result = "";
+     string result = Key;
 
-     if ((Key != "") || (Key[0] != this.FDelimiter)) {
+     if ((Key == "") || (Key[0] != this.FDelimiter)) {
          if (this.FCurrentKey == "" + this.FDelimiter)
             result = this.FDelimiter + Key;
           else result = this.FCurrentKey + this.FDelimiter + Key;
      }
 
-     if (result[result.Length - 1] == this.FDelimiter) result = result.Substring(1);
+     if ((result.Length > 1) && (result[result.Length - 1] == this.FDelimiter)) result = result.Substring(0, result.Length - 1);
 
      return result;
 
@@ -1637,9 +1637,9 @@ namespace MCDataTree {
 
      } while (Key.Length >= 1);
 
-     //if ommited something back it
+     //drop the delimiter left after the last key name
      if (this.FCurrentKey.Length > 1)
-         if (this.FCurrentKey[this.FCurrentKey.Length - 2] == this.FDelimiter)
+         if (this.FCurrentKey[this.FCurrentKey.Length - 1] == this.FDelimiter)
            this.FCurrentKey = this.FCurrentKey.Substring(0, this.FCurrentKey.Length - 1);
 
      return true;
@@ -1943,7 +1943,7 @@ namespace MCDataTree {
 
      if ((Entry != null) && (Entry != this.FRoot)) {
        if (NewName.IndexOf(FDelimiter) >= 0) return false;
-       if (KeyExists(Key.Substring(1, Key.LastIndexOf(this.FDelimiter)) + NewName)) return false;
+       if (KeyExists(Key.Substring(0, Key.LastIndexOf(this.FDelimiter) + 1) + NewName)) return false;
        Entry.ValueName = NewName;
        this.FModified = true;
        return true;
@@ -2477,7 +2477,7 @@ namespace MCDataTree {
         this.FDelimiter = newValue;
 
         if (this.FCurEntry == this.FRoot)
-           this.FCurrentKey = this.FDelimiter + this.FCurrentKey;
+           this.FCurrentKey = "" + this.FDelimiter;
 
         if (! this.FLazyWrite) this.Save();
     }
