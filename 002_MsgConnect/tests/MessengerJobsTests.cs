@@ -239,6 +239,7 @@ public class MessengerJobsTests
             Assert.True(t.WriteWideString("\\Server\\Net", "Host", "box.local"));
             Assert.True(t.WriteBool("\\Server", "Enabled", true));
             Assert.True(t.WriteDouble("\\Server\\Net\\Deep", "Ratio", 2.5));
+            Assert.True(t.WriteString("\\Server", "Name", Encoding.ASCII.GetBytes("nav")));
             Assert.True(t.Save());
 
             var u = new DataTree();
@@ -250,6 +251,9 @@ public class MessengerJobsTests
             Assert.True(u.ReadBool("\\Server", "enabled", false, ref on));
             Assert.True(u.ReadDouble("\\server\\net\\DEEP", "Ratio", 0, ref ratio));
             Assert.Equal(new object[] { 1459, "box.local", true, 2.5 }, new object[] { port, host, on, ratio });
+            byte[] name = null;
+            Assert.True(u.ReadString("\\server", "NAME", null, ref name));
+            Assert.Equal("nav", Encoding.ASCII.GetString(name));
             Assert.True(u.KeyExists("\\sErVeR\\nEt"));
             Assert.True(u.ValueExists("\\Server\\Net", "pOrT"));
             Assert.False(u.KeyExists("\\Server\\Missing"));
@@ -321,6 +325,17 @@ public class MessengerJobsTests
         Assert.True(t.OpenKey("\\", false));
         Assert.True(t.RenameKey("A", "Z"));
         Assert.True(t.KeyExists("\\Z\\B"));
+
+        // A move to a missing key or to the root keeps the entry; queries leave the tree and current key as they were.
+        Assert.True(t.WriteInteger("\\Z", "m", 7));
+        Assert.False(t.MoveEntry("\\Z", "m", "\\Missing"));
+        Assert.True(t.MoveEntry("\\Z", "m", "\\"));
+        Assert.True(t.ValueExists("\\", "m"));
+        Assert.Equal(new[] { -1, -1 }, new[] { t.SubKeysCount("\\Nope"), t.ValuesCount("\\Nope") });
+        Assert.True(t.EnumSubKeys("\\Z", new System.Collections.ArrayList()));
+        Assert.True(t.EnumValues("\\Z", new System.Collections.ArrayList()));
+        Assert.Equal("\\", t.GetCurrentKey());
+        Assert.False(t.KeyExists("\\Nope"));
 
         // A new delimiter at the root makes the root the new delimiter.
         t.SetDelimiter('/');

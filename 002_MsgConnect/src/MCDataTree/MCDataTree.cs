@@ -1141,13 +1141,14 @@ namespace MCDataTree {
     {
      string S = this.FCurrentKey;
 
-     if (this.OpenKey(Key, true)) {
+     if (this.OpenKey(Key, false)) {
 
  IEnumerator myEnumerator = this.FCurEntry.Children.GetEnumerator();
         while ( myEnumerator.MoveNext() ) 
          if (((MCTreeItem)myEnumerator.Current).IsKey)
            Strings.Add(((MCTreeItem)myEnumerator.Current).ValueName);
 
+        this.OpenKey(S, false);
         return true;
      }
 
@@ -1168,13 +1169,14 @@ namespace MCDataTree {
     {
      string TempKey = this.FCurrentKey;
 
-     if (this.OpenKey(Key, true)) {
+     if (this.OpenKey(Key, false)) {
 
  IEnumerator myEnumerator = this.FCurEntry.Children.GetEnumerator();
         while ( myEnumerator.MoveNext() ) 
          if (! ((MCTreeItem)myEnumerator.Current).IsKey)
            Strings.Add(((MCTreeItem)myEnumerator.Current).ValueName);
 
+      this.OpenKey(TempKey, false);
       return true;
      }
 
@@ -1406,11 +1408,12 @@ namespace MCDataTree {
      if (this.OpenKey(Key, false)) {
          CurEntry = this.FCurEntry.GetValue(ValueName);
 
-         if (CurEntry != null) {
-          NewEntry = this.GetValueEntry(NewKey, "");
+         if ((CurEntry != null) && this.OpenKey(NewKey, false)) {
+          NewEntry = this.FCurEntry;
 
           CurEntry.Parent = NewEntry;
 
+          this.OpenKey(TempKey, false);
           return true;
          }
      }
@@ -1861,13 +1864,15 @@ namespace MCDataTree {
     * DefValue MCStringArray
     * Value MCStringArray
     */
-    public bool ReadString(string Key, string ValueName, byte[] DefValue, byte[] Value)
+    public bool ReadString(string Key, string ValueName, byte[] DefValue, ref byte[] Value)
     {
     string S = "";
 
-     if (this.ReadWideString(Key, ValueName, "", ref S))
+     if (this.ReadWideString(Key, ValueName, "", ref S)) {
        Value =  this.DecodeAnsiString(S);
-     else Value = DefValue;
+       return true;
+     }
+     Value = DefValue;
 
       return false;
     }
