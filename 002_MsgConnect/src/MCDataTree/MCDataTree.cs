@@ -1747,11 +1747,13 @@ namespace MCDataTree {
            Value = Entry.ValueData.IntValue;
            return true;
        } else {
+        try {
         if (Entry.ValueData.ValueType == 3)
            Value = System.Convert.ToInt32(this.EncodeAnsiString(Entry.ValueData.StrValue),10);
         else if (Entry.ValueData.ValueType == 7)
                Value = System.Convert.ToInt32(Entry.ValueData.WideStrValue,10);
              else Value = DefValue;
+        } catch { Value = DefValue; }
        }
      } else Value = DefValue;
 
@@ -1824,10 +1826,10 @@ namespace MCDataTree {
      if (Entry != null) {
 
       if (Entry.ValueData.ValueType == 4) {
-         Value = Entry.ValueData.MStrValue.ToString();
+         Value = String.Join(Environment.NewLine, Array.ConvertAll<byte[], string>((byte[][])Entry.ValueData.MStrValue.ToArray(typeof(byte[])), this.EncodeAnsiString));
          return true; 
       } else if (Entry.ValueData.ValueType == 8) {
-         Value = Entry.ValueData.MWideStrValue.ToString();
+         Value = String.Join(Environment.NewLine, (string[])Entry.ValueData.MWideStrValue.ToArray(typeof(string)));
          return true; 
       } else if (Entry.ValueData.ValueType == 3) {
          Value = this.EncodeAnsiString(Entry.ValueData.StrValue);
@@ -1897,6 +1899,7 @@ namespace MCDataTree {
           Value = Entry.ValueData.DoubleValue;
           return true;
        } else {
+        try {
         if (Entry.ValueData.ValueType == 3) 
           Value = Convert.ToDouble(this.EncodeAnsiString(Entry.ValueData.StrValue), getDoubleFormat());
         else 
@@ -1907,6 +1910,7 @@ namespace MCDataTree {
            Value = Entry.ValueData.IntValue;
         else   
            Value = DefValue;
+        } catch { Value = DefValue; }
        }    
       } else Value = DefValue;
 
@@ -1995,7 +1999,7 @@ namespace MCDataTree {
      bool result = false;
      
      //if path is empty return - cannot save 
-     if (FPath == null) return false;
+     if (String.IsNullOrEmpty(FPath)) return false;
 
      //actio before save
      BeforeSave();
