@@ -100,7 +100,7 @@ namespace MsgConnect
 		public override void AddRange(ICollection c)
 		{
 			int i;
-			base.AddRange(c);
+			base.InsertRange(Count,c);
 			for(i=0;i<c.Count;i++)
 			{
 				fObjects.Add(null);
@@ -123,8 +123,11 @@ namespace MsgConnect
 		public override Object Clone()
 		{
 			StringList sl;
-			sl=(StringList) base.Clone();
+			sl=new StringList();
+			sl.AddRange(this);
 			sl.fObjects=(ArrayList) fObjects.Clone();
+			sl.fCaseSensitive=fCaseSensitive;
+			sl.fUnicode=fUnicode;
 			return (Object) sl;
 		}
 
@@ -529,7 +532,7 @@ namespace MsgConnect
 		/// </summary>
 		public override void Reverse()
 		{
-			base.Reverse();
+			base.Reverse(0,Count);
 			fObjects.Reverse();
 		}
 
@@ -586,8 +589,9 @@ namespace MsgConnect
 		/// <param name="stream">Stream to load from</param>
 		public void LoadFromStream(System.IO.Stream stream)
 		{
-			byte[] B=new byte[checked((uint)stream.Length)];
+			byte[] B=new byte[checked((uint)(stream.Length-stream.Position))];
 			System.Text.Encoding coding;
+			int n=0, r;
 
 			if(fUnicode)
 			{
@@ -598,8 +602,11 @@ namespace MsgConnect
 				coding=System.Text.Encoding.ASCII;
 			}
 
-			stream.Read(B,0,(int)stream.Length);
-			Text=coding.GetString(B,0,B.Length);
+			while(n<B.Length && (r=stream.Read(B,n,B.Length-n))>0)
+			{
+				n+=r;
+			}
+			Text=coding.GetString(B,0,n);
 		}
 
 
@@ -628,7 +635,7 @@ namespace MsgConnect
 			}
 			else
 			{
-				return String.Compare((string)obj1,(string)obj2,fCaseSensitive);
+				return String.Compare((string)obj1,(string)obj2,!fCaseSensitive);
 			}
 		}
 
