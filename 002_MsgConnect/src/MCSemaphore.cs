@@ -18,20 +18,21 @@ namespace MsgConnect
 		public bool WaitOne(uint timeout)
 		{
 			bool B;
-			Monitor.Enter(this);
-			if(semValue!=0)
+			do
 			{
-				semSignal.Reset();
+				Monitor.Enter(this);
+				if(semValue!=0)
+				{
+					semValue--;
+					// pass the signal on while releases are left, else clear it
+					if(semValue!=0) semSignal.Set(); else semSignal.Reset();
+					Monitor.Exit(this);
+					return true;
+				}
 				Monitor.Exit(this);
-				return true;
-			}
-			Monitor.Exit(this);
 
-			B=semSignal.WaitOne((int)timeout,false);
-			if(B)
-			{
-				lock(this){semValue--;}
-			}
+				B=semSignal.WaitOne((int)timeout,false);
+			} while(B);
 			return B;
 		}
 

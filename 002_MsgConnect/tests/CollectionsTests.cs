@@ -1,4 +1,5 @@
-// StringList keeps one object per string.
+// StringList keeps one object per string; MCSemaphore counts its releases.
+using System.Threading;
 using MsgConnect;
 using Xunit;
 
@@ -25,4 +26,24 @@ public class CollectionsTests
         Assert.Equal(new[] { "b", "B" }, s.ToArray());
     }
 
+    [Fact]
+    public void MCSemaphore_EachReleaseLetsOneWaiterThrough()
+    {
+        var sem = new MCSemaphore(0);
+        sem.Release();
+        Assert.True(sem.WaitOne(0));
+        Assert.False(sem.WaitOne(0));
+
+        int got = 0;
+        var waiters = new Thread[2];
+        for (int i = 0; i < waiters.Length; i++)
+        {
+            waiters[i] = new Thread(() => { if (sem.WaitOne(3000)) Interlocked.Increment(ref got); });
+            waiters[i].Start();
+        }
+        Thread.Sleep(200);
+        sem.Release(); sem.Release();
+        foreach (var w in waiters) w.Join();
+        Assert.Equal(2, got);
+    }
 }
