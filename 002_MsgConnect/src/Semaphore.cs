@@ -25,7 +25,7 @@ namespace MsgConnect
 
 		public override void Close()
 		{
-			SysUtils.CloseHandle(Handle);
+			// the base owns the handle and closes it once
 			base.Close();
 		}
 	}
