@@ -65,7 +65,8 @@ namespace MsgConnect
 			OutDataSize = InDataSize + SizeOfInt32;
 			OutData = new byte[(int) OutDataSize]; 
 
-			// Calculate the checksum
+			// Calculate the checksum of the bytes sent
+			if (InData.Length > InDataSize) Array.Resize(ref InData, InDataSize);
 			int AdlerValue = AdlerBuffer (1, InData);
 
 			// Copy in the adler

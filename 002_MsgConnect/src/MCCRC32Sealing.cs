@@ -72,6 +72,7 @@ namespace MsgConnect
 			}
 			OutDataSize = InDataSize+SizeOfInt32;
 			OutData = new byte[unchecked((uint) OutDataSize)];
+			if (InData.Length > InDataSize) Array.Resize(ref InData, InDataSize);   // the CRC covers only the bytes sent
 			int crc = CRCBuffer(1, InData);
 			// store the 4 bytes of the CRC at the head of the buffer, followed by the data
 			for (int i = 0; i < SizeOfInt32; i++)

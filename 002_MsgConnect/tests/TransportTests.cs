@@ -135,6 +135,13 @@ public class TransportTests
             byte[] text = Encoding.ASCII.GetBytes(new string('z', 3000)), data = text;   // UDP carries 512 bytes: compressed only
             Assert.Equal(12, Send(m, Address(server), 9, ref data));
             Assert.Equal(Reversed(text), data);
+
+            byte[] output, plain; int size, plainSize; bool ok;
+            server.Sealer.Seal("", text, 100, out output, out size, out ok);   // only the first 100 bytes are sealed
+            server.Sealer.UnSeal("", output, size, out plain, out plainSize, 0, out ok);
+            Assert.True(ok);
+            Assert.Equal(100, plainSize);
+
         }
         finally
         {
