@@ -59,7 +59,7 @@ namespace MsgConnect
 					result = uncompress(OutputBuffer, ref OutputSize, InData, (uint)InDataSize);
 					Multiplier *= 2;
 				} while (result == -5 && OutputBuffer.Length < MaxOutputSize);
-				if (result == -5)
+				if (result != 0)
 				{
 					OutData = InData;
 					OutDataSize = InDataSize;

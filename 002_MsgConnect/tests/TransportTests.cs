@@ -142,6 +142,11 @@ public class TransportTests
             Assert.True(ok);
             Assert.Equal(100, plainSize);
 
+            server.Compressor.Compress("", text, text.Length, out output, out size, out ok);
+            output[size - 1] ^= 1;                                              // corrupt the stored check value
+            server.Compressor.Decompress("", output, size, out plain, out plainSize, 1, out ok);
+            Assert.False(ok);
+
         }
         finally
         {
