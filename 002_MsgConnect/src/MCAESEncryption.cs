@@ -41,6 +41,7 @@ namespace MsgConnect
 
 			MCAESKeyRecord Keys = FindKeyRecord(Remote);
 			if (Keys==null) Keys = FDefaultKeys;
+			if (Keys.DecKey.Length==0) {success=false;return;}
 			
 			MemoryStream str = new MemoryStream(InData, 0, InDataSize, true, true);
 			BinaryReader rd = new BinaryReader(str);
@@ -48,6 +49,8 @@ namespace MsgConnect
 			if (rd.ReadInt32()!=InDataSize) {success=false;return;}
 
 			OutDataSize = rd.ReadInt32();
+			// the last block holds at least one byte of the stored length
+			if (OutDataSize<0 || OutDataSize<=(InDataSize/AESEncryptor.cbBlock-1)*AESEncryptor.cbBlock) {OutDataSize=0;success=false;return;}
 			OutData = new byte[OutDataSize];
 			if (OutData==null) throw new MCError(MCError.NotEnoughMemory);
 
@@ -98,6 +101,7 @@ namespace MsgConnect
 
 			MCAESKeyRecord Keys = FindKeyRecord(Remote);
 			if (Keys==null) Keys = FDefaultKeys;
+			if (Keys.EncKey.Length==0) {OutData=InData;OutDataSize=InDataSize; Success=false;return;}
 
 			OutDataSize = InDataSize & (~(AESEncryptor.cbBlock-1));
 			if ((InDataSize & (AESEncryptor.cbBlock-1))!=0) OutDataSize+=AESEncryptor.cbBlock;

@@ -147,6 +147,13 @@ public class TransportTests
             server.Compressor.Decompress("", output, size, out plain, out plainSize, 1, out ok);
             Assert.False(ok);
 
+            foreach (int length in new[] { -1, 16 })                            // stored length below the blocks it came in
+            {
+                server.Encryptor.Encrypt("", text, 100, out output, out size, out ok);
+                BitConverter.GetBytes(length).CopyTo(output, 4);
+                server.Encryptor.Decrypt("", output, size, out plain, out plainSize, server.Encryptor.GetID(), out ok);
+                Assert.False(ok);
+            }
         }
         finally
         {
