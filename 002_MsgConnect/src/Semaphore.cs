@@ -25,7 +25,8 @@ namespace MsgConnect
 
 		public override void Close()
 		{
-			// the base owns the handle and closes it once
+			SysUtils.CloseHandle(Handle);
+			Handle = InvalidHandle;	// closed here: the base must not close it again
 			base.Close();
 		}
 	}
