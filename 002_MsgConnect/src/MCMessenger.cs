@@ -1011,49 +1011,54 @@ namespace MsgConnect
 				this.CleanupQueues();
 
 			Monitor.Enter(this.CompleteQueue.SyncRoot);
-			while(aIndex < this.CompleteQueue.Count)
+			try
 			{
-				Info = (MCMessageInfo)(this.CompleteQueue[aIndex]);
-				this.CompleteQueue.RemoveAt(aIndex);
-				FwdInfo = null;
-
-				Monitor.Enter(this.ForwardQueue.SyncRoot);
-				fnIndex = FindMessageInQueue(Info.OrigID, this.ForwardQueue);
-				if(-1 != fnIndex)
-					FwdInfo = (MCMessageInfo)(this.ForwardQueue[fnIndex]);
-
-				if(FwdInfo != null)
+				while(aIndex < this.CompleteQueue.Count)
 				{
-					this.ForwardQueue.Remove(FwdInfo);
-					Monitor.Exit(this.ForwardQueue.SyncRoot);
-					FwdInfo.MCError = Info.MCError;
-					FwdInfo.Message = (MCMessage)Info.Message.Clone();
-					Info.Message.DataSize = 0;
-					Info.Message.Data = null;
-					this.DoMessageProcessed(FwdInfo);
-				}
-				else
-				{
-					Monitor.Exit(this.ForwardQueue.SyncRoot);
-					if(Info.State == MCMessageState.imsComplete)
+					Info = (MCMessageInfo)(this.CompleteQueue[aIndex]);
+					this.CompleteQueue.RemoveAt(aIndex);
+					FwdInfo = null;
+
+					Monitor.Enter(this.ForwardQueue.SyncRoot);
+					fnIndex = FindMessageInQueue(Info.OrigID, this.ForwardQueue);
+					if(-1 != fnIndex)
+						FwdInfo = (MCMessageInfo)(this.ForwardQueue[fnIndex]);
+
+					if(FwdInfo != null)
 					{
-						if(Info.NotifyProc != null)
-							Info.NotifyProc(Info.UserData, ref Info.Message);
+						this.ForwardQueue.Remove(FwdInfo);
+						Monitor.Exit(this.ForwardQueue.SyncRoot);
+						FwdInfo.MCError = Info.MCError;
+						FwdInfo.Message = (MCMessage)Info.Message.Clone();
+						Info.Message.DataSize = 0;
+						Info.Message.Data = null;
+						this.DoMessageProcessed(FwdInfo);
 					}
-					else if(Info.State == MCMessageState.imsExpired)
+					else
 					{
-						if(Info.TimeoutProc != null)
-							Info.TimeoutProc(Info.UserData, ref Info.Message);
-					}
-					else if(Info.State == MCMessageState.imsFailed)
-					{
-						if(Info.ErrorProc != null)
-							Info.ErrorProc(Info.UserData, ref Info.Message, (int)Info.MCError);
+						Monitor.Exit(this.ForwardQueue.SyncRoot);
+						if(Info.State == MCMessageState.imsComplete)
+						{
+							if(Info.NotifyProc != null)
+								Info.NotifyProc(Info.UserData, ref Info.Message);
+						}
+						else if(Info.State == MCMessageState.imsExpired)
+						{
+							if(Info.TimeoutProc != null)
+								Info.TimeoutProc(Info.UserData, ref Info.Message);
+						}
+						else if(Info.State == MCMessageState.imsFailed)
+						{
+							if(Info.ErrorProc != null)
+								Info.ErrorProc(Info.UserData, ref Info.Message, (int)Info.MCError);
+						}
 					}
 				}
 			}
-			
-			Monitor.Exit(this.CompleteQueue.SyncRoot);
+			finally
+			{
+				Monitor.Exit(this.CompleteQueue.SyncRoot);
+			}
 		}
 
 		internal void DoSendMessage(string Destination, MCMessageInfo Info)

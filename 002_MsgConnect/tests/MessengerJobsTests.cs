@@ -86,6 +86,12 @@ public class MessengerJobsTests
             Assert.True(PumpUntil(client.M, () => replied != -1), "callback not called");
             Assert.Equal(10, replied);
             Assert.Equal("ud", data);
+            // A callback that throws leaves the complete queue free for the messenger's other threads.
+            client.M.SendMessageCallback(server.Addr, Msg(7), (object ud, ref MCMessage m) => { throw new InvalidOperationException(); }, null, null);
+            Assert.Throws<InvalidOperationException>(() => PumpUntil(client.M, () => false));
+            var other = new Thread(() => client.M.DispatchMessages()) { IsBackground = true };
+            other.Start();
+            Assert.True(other.Join(2000), "complete queue left locked");
 
             var slow = Msg(9); int r;
             var t0 = DateTime.Now;
