@@ -288,8 +288,8 @@ namespace MsgConnect
 				Monitor.Exit(this.IncomingQueue.SyncRoot);
 			}
 			this.DispatchCompleteMessages();
-			Monitor.Enter(this.IncomingQueue.SyncRoot);
 			Monitor.Enter(this);
+			Monitor.Enter(this.IncomingQueue.SyncRoot);
 			Result = this.HasPendingMessages(this.IncomingQueue);
 			if(Result != -1)
 			{
