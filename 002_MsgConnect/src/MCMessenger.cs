@@ -50,6 +50,7 @@ namespace MsgConnect
 		public MCMessenger() : base()
 		{
 			this.FThreadID_net = MCBaseConst.IntGetCurrentThreadID();
+			this.FThreadID = (uint)AppDomain.GetCurrentThreadId();
             this.FQueues = new System.Collections.ArrayList();
             this.IncomingQueue = new System.Collections.ArrayList();
             this.ForwardQueue = new System.Collections.ArrayList();
@@ -1068,7 +1069,7 @@ namespace MsgConnect
 			{
 				string RouteAddress;
 				int i1 = Destination.IndexOf("|", 0, Destination.Length);
-                RouteAddress = this.FRouter.TranslateAddress(Destination.Substring(0, i1));
+                RouteAddress = i1 < 0 ? "" : this.FRouter.TranslateAddress(Destination.Substring(0, i1));
 				if(RouteAddress.Length > 0)
 					Destination = RouteAddress + "|" + Destination;
 			}
@@ -1218,6 +1219,7 @@ namespace MsgConnect
             long LastTickCount;
 			bool Expired;
 			lock(this)
+			lock(this.ForwardQueue.SyncRoot)
 			{
 				i = 0;
 				TickCount = Environment.TickCount;
