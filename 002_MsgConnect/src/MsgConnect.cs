@@ -932,22 +932,20 @@ namespace MsgConnect{
 
 		protected internal void ReplyReceived(MCMessageInfo Info) {
 			lock(this)  {
-				lock (FMessenger.CompleteQueue.SyncRoot) {
-					if (FMessenger != null) {
-					// place reply (now in Info 'object') in the incoming queue
-						lock(FMessenger) {
-							lock (FMessenger.CompleteQueue.SyncRoot) {
-								FMessenger.CompleteQueue.Add(Info);
-								FMessenger.CompleteEvent.Set();
-								if (Info.ReplyFlag != null) {
-									Info.ReplyFlag.Set();
-								}
+				if (FMessenger != null) {
+				// place reply (now in Info 'object') in the incoming queue
+					lock(FMessenger) {
+						lock (FMessenger.CompleteQueue.SyncRoot) {
+							FMessenger.CompleteQueue.Add(Info);
+							FMessenger.CompleteEvent.Set();
+							if (Info.ReplyFlag != null) {
+								Info.ReplyFlag.Set();
 							}
 						}
 					}
-					else {
-						Info = null;
-					}
+				}
+				else {
+					Info = null;
 				}
 			}
 		}
