@@ -71,7 +71,7 @@ namespace MsgConnect
 			if (Message.DataSize>0)
 			{
 				Message.Data = new byte[Message.DataSize];
-				Msg.Data.CopyTo(Message.Data, 0);
+				Array.Copy(Msg.Data, Message.Data, Math.Min(Msg.Data.Length, Message.DataSize));
 			}
 
 			Credentials = new MCMessageCredentials();

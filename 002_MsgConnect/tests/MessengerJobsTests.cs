@@ -104,6 +104,8 @@ public class MessengerJobsTests
             client.M.MaxTimeout = 5000;
             var after = Msg(7);
             Assert.Equal(10, client.M.SendMessage(server.Addr, ref after, null));
+            var part = Msg(7, "abcdefgh"); part.DataSize = 4;        // a buffer longer than the message
+            Assert.Equal(10, client.M.SendMessage(server.Addr, ref part, null));
         }
     }
 
