@@ -114,6 +114,16 @@ namespace MsgConnect
 			LClone.State = State;
 			LClone.Time = Time;
 			LClone.UserData = UserData;
+			LClone.Transport = Transport;
+			LClone.StartTime = StartTime;
+			LClone.Timeout = Timeout;
+			LClone.TimeoutProc = TimeoutProc;
+			LClone.ErrorProc = ErrorProc;
+			LClone.TransactCmd = TransactCmd;
+			LClone.TransactID = TransactID;
+			LClone.RecvPath = RecvPath;
+			LClone.RouteTo = RouteTo;
+			LClone.Intermed = Intermed;
 
 			return LClone;
 		}
@@ -126,7 +136,7 @@ namespace MsgConnect
 			if (rd.ReadInt32()==0) IsSendMsg=false; else IsSendMsg=true;
 
 			byte[] LQueue = rd.ReadBytes(32);
-			DQueue = Encoding.ASCII.GetString(LQueue, 0, LQueue.Length);
+			DQueue = Encoding.ASCII.GetString(LQueue, 0, LQueue.Length).TrimEnd('\0');
 
 			Credentials.UserName = rd.ReadBytes(16);
 			Credentials.Password = rd.ReadBytes(16);

@@ -97,6 +97,24 @@ public class TransportTests
         }
     }
 
+    [Fact]
+    public void MessageInfo_StreamRoundTrip_And_Clone()
+    {
+        var info = new MCMessageInfo { DQueue = "q", RecvPath = "UDP:10.0.0.1:1459", RouteTo = "UDP:10.0.0.2:1459", Timeout = 5000, TransactID = 3 };
+        var stream = new MemoryStream();
+        info.WriteToStream(stream);
+        stream.Position = 0;
+        var read = new MCMessageInfo();
+        read.ReadFromStream(stream);
+        Assert.Equal("q", read.DQueue);
+
+        MCNotifyProc onTimeout = (object ud, ref MCMessage msg) => { };
+        info.TimeoutProc = onTimeout;
+        var clone = (MCMessageInfo)info.Clone();
+        Assert.Equal(new object[] { "UDP:10.0.0.1:1459", "UDP:10.0.0.2:1459", 5000u, 3, onTimeout },
+                     new object[] { clone.RecvPath, clone.RouteTo, clone.Timeout, clone.TransactID, clone.TimeoutProc });
+    }
+
     static MCBaseTransport NewTransport(string kind)
     {
         if (kind == "LOCAL") return new MCDirectTransport();
