@@ -219,7 +219,7 @@ namespace MsgConnect
 						DateTime now = DateTime.Now;
 						long ticks_start = now.Ticks;
 						int To = Owner.MaxTimeout;
-						long ticks_end = ticks_start + To * MCBaseConst.MSEC_TO_TICKS;
+						long ticks_end = ticks_start + (long)To * MCBaseConst.MSEC_TO_TICKS;
 
 						// get the total message size
 						int TMS = pMMFHeader.dwDataSize;
@@ -248,7 +248,7 @@ namespace MsgConnect
 							if (ticks_now > ticks_end && To != -1)
 								throw new MCError(13);
 							else if (To != -1)				// wait state again
-								To = (int)(ticks_end - ticks_now) / MCBaseConst.MSEC_TO_TICKS;
+								To = (int)((ticks_end - ticks_now) / MCBaseConst.MSEC_TO_TICKS);
 							
 							WaitHandle[] h = new WaitHandle[2];
 							h[0] = FStopEvent;
@@ -268,7 +268,7 @@ namespace MsgConnect
 								if (ticks_now > ticks_end && To != -1)
 									throw new MCError(13);
 								else if (To != -1)				// wait state again
-									To = (int)(ticks_end - ticks_now) / MCBaseConst.MSEC_TO_TICKS;
+									To = (int)((ticks_end - ticks_now) / MCBaseConst.MSEC_TO_TICKS);
 							
 								h[0] = FStopEvent;
 								h[1] = FRequestEvent;

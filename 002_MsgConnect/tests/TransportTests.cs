@@ -61,7 +61,7 @@ public class TransportTests
         string dir = Path.GetDirectoryName(typeof(TransportTests).Assembly.Location);
         var peer = Process.Start(new ProcessStartInfo("mono", "\"" + Path.Combine(dir, "MmfPeer.exe") + "\" \"" + peerName + "\"")
             { UseShellExecute = false, RedirectStandardInput = true, RedirectStandardOutput = true });
-        var t = new MCMMFTransport { MessengerName = Session + "TransportTests" };
+        var t = new MCMMFTransport { MessengerName = Session + "TransportTests", MaxTimeout = 300000 };   // over 214 s, as the peer's
         try
         {
             Assert.Equal("ready", peer.StandardOutput.ReadLine());

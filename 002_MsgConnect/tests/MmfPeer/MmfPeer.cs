@@ -1,7 +1,7 @@
 // Second process of the cross-process MMF test: a messenger with queue "q" and an active
 // MCMMFTransport named by args[0]. Replies to SendMessage with Result = MsgCode + Param1 + Param2
 // and the data reversed; code 2 (posted) is counted; code 3 answers the count and the last posted
-// data. Prints "ready" once active and ends when its stdin closes.
+// data. Its transport waits up to 300 s (MaxTimeout). Prints "ready" once active and ends when its stdin closes.
 using System;
 using System.Threading;
 using MsgConnect;
@@ -23,7 +23,7 @@ static class MmfPeer
             m.DataSize = m.Data == null ? 0 : m.Data.Length;
             e.Handled = true;
         };
-        var transport = new MCMMFTransport { MessengerName = args[0], Messenger = messenger };
+        var transport = new MCMMFTransport { MessengerName = args[0], Messenger = messenger, MaxTimeout = 300000 };
         transport.Active = true;
         bool done = false;
         new Thread(() => { Console.In.ReadToEnd(); done = true; }) { IsBackground = true }.Start();
