@@ -270,11 +270,11 @@ namespace MsgConnect
 					
 					TMMFFreeMutex.ReleaseMutex();
 				}
-				catch (MCError e)
+				catch (Exception e)
 				{
-					if (mutexOwned)
+					if (mutexOwned || e is AbandonedMutexException)	// an abandoned mutex is acquired by the wait
 						TMMFFreeMutex.ReleaseMutex();
-					pInfo.MCError = e.ErrorCode;
+					pInfo.MCError = e is MCError ? ((MCError)e).ErrorCode : 8;
 					Owner.DeliveryFailed(pInfo);
 				}
 			}

@@ -83,6 +83,15 @@ public class TransportTests
             Assert.Equal(11, Send(m, to, 8, ref data));
             Assert.Equal(Reversed(big), data);
 
+            // A sender that ended holding the peer's free mutex: this message fails, the next one goes through.
+            Mutex held = null;
+            var gone = new Thread(() => held = new Mutex(true, peerName + "_MMFFreeMutex"));
+            gone.Start(); gone.Join();
+            Assert.Equal(MCError.GenTransportFailure, Assert.Throws<MCError>(() => { byte[] d = new byte[1]; Send(m, to, 1, ref d); }).ErrorCode);
+            data = new byte[1];
+            Assert.Equal(4, Send(m, to, 1, ref data));
+            held.Close();
+
             var e = Assert.Throws<MCError>(() => { byte[] d = new byte[1]; Send(m, "MMF:" + Session + "NoSuchMessenger|q", 1, ref d); });
             Assert.Equal(MCError.GenTransportFailure, e.ErrorCode);
 
