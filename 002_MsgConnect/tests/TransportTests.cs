@@ -109,7 +109,7 @@ public class TransportTests
     [Fact]
     public void MessageInfo_StreamRoundTrip_And_Clone()
     {
-        var info = new MCMessageInfo { DQueue = "q", RecvPath = "UDP:10.0.0.1:1459", RouteTo = "UDP:10.0.0.2:1459", Timeout = 5000, TransactID = 3 };
+        var info = new MCMessageInfo { DQueue = "q", RecvPath = "UDP:127.0.0.1:1459", RouteTo = "UDP:127.0.0.1:1460", Timeout = 5000, TransactID = 3 };
         var stream = new MemoryStream();
         info.WriteToStream(stream);
         stream.Position = 0;
@@ -120,7 +120,7 @@ public class TransportTests
         MCNotifyProc onTimeout = (object ud, ref MCMessage msg) => { };
         info.TimeoutProc = onTimeout;
         var clone = (MCMessageInfo)info.Clone();
-        Assert.Equal(new object[] { "UDP:10.0.0.1:1459", "UDP:10.0.0.2:1459", 5000u, 3, onTimeout },
+        Assert.Equal(new object[] { "UDP:127.0.0.1:1459", "UDP:127.0.0.1:1460", 5000u, 3, onTimeout },
                      new object[] { clone.RecvPath, clone.RouteTo, clone.Timeout, clone.TransactID, clone.TimeoutProc });
     }
 
