@@ -194,11 +194,11 @@ loadcnfc:
         Dim retval As Integer, hProcess As Integer
         Dim exitcode As Integer
 
-        hProcess = OpenProcess(&H400, 0, Shell(CmdLine, vbNormalFocus))
+        hProcess = OpenProcess(PROCESS_QUERY_INFORMATION, 0, Shell(CmdLine, vbNormalFocus))
         Do
             retval = GetExitCodeProcess(hProcess, exitcode)
             Sleep(100)
-        Loop While exitcode = &H103   'Process is still running
+        Loop While exitcode = STILL_ACTIVE
         CloseHandle(hProcess)
 
     End Sub
@@ -260,7 +260,7 @@ loadcnfc:
             Case 0  'ScanFile
                 scan = ScanFile(strdata)
                 Args.Message.Result = scan.scanStatus
-                If scan.scanStatus <> 13 Then
+                If scan.scanStatus <> ScanResValue.vseScanResultError Then
                     If scan.alertas > 0 Then
                         For i = 0 To scan.alertas - 1
                             alerta = GetScanAlert(i)
@@ -365,52 +365,52 @@ loadcnfc:
                             AlertThread = AlertThread & retstr.ToString
 
                             Select Case alerta.ScanResult
-                                Case 0
+                                Case ScanRes.vseScanResultNone
                                     alertstate = "Correcto"
-                                Case 1
+                                Case ScanRes.vseScanResultNotScanned
                                     alertstate = "No analizado"
-                                Case 2
+                                Case ScanRes.vseScanResultDamaged
                                     alertstate = "Dañado"
-                                Case 3
+                                Case ScanRes.vseScanResultEncrypted
                                     alertstate = "Encriptado"
-                                Case 4
+                                Case ScanRes.vseScanResultUnsupportedType
                                     alertstate = "No soportado"
-                                Case 6
+                                Case ScanRes.vseScanResultFound
                                     alertstate = "Infectado"
-                                Case 7
+                                Case ScanRes.vseScanResultDisinfected
                                     alertstate = "Desinfectado"
-                                Case 8
+                                Case ScanRes.vseScanResultDeleted
                                     alertstate = "Eliminado"
-                                Case 9
+                                Case ScanRes.vseScanResultPendingDelete
                                     alertstate = "Eliminado"
-                                Case 10
+                                Case ScanRes.vseScanResultDisinfectionFailed
                                     alertstate = "Fallo en desinfección"
-                                Case 11
+                                Case ScanRes.vseScanResultDeleteFailed
                                     alertstate = "Fallo en eliminación"
-                                Case 12
+                                Case ScanRes.vseScanResultDeleteUnsafe
                                     alertstate = "Insegura su eliminación"
-                                Case 13
+                                Case ScanRes.vseScanResultError
                                     alertstate = "Error"
-                                Case 14
+                                Case ScanRes.vseScanResultNoOpen
                                     alertstate = "Sin Acceso"
                                 Case Else
                                     alertstate = "Alerta desconocida"
 
                             End Select
                             Select Case alerta.objecttype
-                                Case 0
+                                Case OBJECT_TYPE_FILE
                                     alertobj = "Archivo"
-                                Case 1
+                                Case OBJECT_TYPE_BOOT_SECTOR
                                     alertobj = "Sector de inicio"
-                                Case 2
+                                Case OBJECT_TYPE_PROCESS
                                     alertobj = "Proceso"
-                                Case 3
+                                Case OBJECT_TYPE_REGISTRY_KEY
                                     alertobj = "Registro"
-                                Case 4
+                                Case OBJECT_TYPE_COOKIE
                                     alertobj = "Cookie"
-                                Case 5
+                                Case OBJECT_TYPE_MIME_MESSAGE
                                     alertobj = "MIME"
-                                Case 6
+                                Case OBJECT_TYPE_STREAM
                                     alertobj = "Cadena de caracteres"
 
                             End Select
@@ -586,7 +586,7 @@ loadcnfc:
                             scan.scanStatus = -1
                         End If
                         If Pount = 0 Then
-                            If scan.scanStatus <> 8 And scan.alertas > 0 Then
+                            If scan.scanStatus <> ScanResValue.vseScanResultDeleted And scan.alertas > 0 Then
                                 alertpath = Replace(StrConvert(Delim), vbNullChar, "")
                                 If My.Computer.FileSystem.FileExists(alertpath) Then
                                     ultradelete(alertpath)
@@ -594,9 +594,9 @@ loadcnfc:
                                 If My.Computer.FileSystem.FileExists(alertpath) Then
                                     DestroyOnReboot(alertpath)
 
-                                    scan.scanStatus = 2001
+                                    scan.scanStatus = ScanResValue.OBJECT_STATUS_BOOTDEL
                                 Else
-                                    scan.scanStatus = 2000
+                                    scan.scanStatus = ScanResValue.OBJECT_STATUS_ULTRADEL
                                 End If
                             End If
                         End If
