@@ -116,11 +116,8 @@ Partial Public Class NavService
         End If
     End Sub
     Private Sub pingme()
-        Dim Reply, Response As MCMessage
+        Dim Reply As MCMessage
         Dim Res As Integer
-        Dim lvi As ListViewItem
-        Dim alt
-
 
         Reply = New MCMessage
         Reply.MsgCode = 200
@@ -205,21 +202,15 @@ loadcnfc:
 
     Private Function StrConvert(ByVal str As String) As String
         Dim b() As Byte = System.Text.Encoding.Unicode.GetBytes(str & vbNullChar)
-        Dim ret As String = System.Text.Encoding.Unicode.GetString(b)
-
-        Return ret
+        Return System.Text.Encoding.Unicode.GetString(b)
     End Function
     Private Function StrConvertUTF8(ByVal str As String) As String
         Dim b() As Byte = System.Text.Encoding.Unicode.GetBytes(str & vbNullChar)
-        Dim ret As String = System.Text.Encoding.UTF8.GetString(b)
-
-        Return ret
+        Return System.Text.Encoding.UTF8.GetString(b)
     End Function
     Private Function StrConvertF(ByVal str As String) As String
         Dim b() As Byte = System.Text.Encoding.Unicode.GetBytes(str)
-        Dim ret As String = System.Text.Encoding.Unicode.GetString(b)
-
-        Return ret
+        Return System.Text.Encoding.Unicode.GetString(b)
     End Function
 
 
@@ -726,7 +717,7 @@ merr:   FrmDbg.txtdbg.Text = FrmDbg.txtdbg.Text & "Error en " & Args.Message.Msg
     End Sub
 
     Private Function IsInQuarantineFolder(ByVal filePath As String) As Boolean
-        Dim baseDir As String = System.IO.Path.GetFullPath(System.IO.Path.Combine(My.Application.Info.DirectoryPath, CStr(QuarenteneFolder)))
+        Dim baseDir As String = System.IO.Path.GetFullPath(System.IO.Path.Combine(My.Application.Info.DirectoryPath, QuarenteneFolder))
         If Not baseDir.EndsWith(System.IO.Path.DirectorySeparatorChar.ToString()) Then
             baseDir = baseDir & System.IO.Path.DirectorySeparatorChar
         End If
@@ -933,7 +924,7 @@ upderr:
     End Sub
 
     Private Sub TimerPatch_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles TimerPatch.Elapsed
-        Dim PatchDate As DateTime, Patch As Integer, tObj  ' Time object id.
+        Dim PatchDate As DateTime, Patch As Integer
         Dim dwState As Integer ' connection state.
         PatchDate = New DateTime(LastPatch.Substring(6, 4), LastPatch.Substring(3, 2), LastPatch.Substring(0, 2), LastPatch.Substring(11, 2), LastPatch.Substring(14, 2), 0)
         If InternetGetConnectedState(dwState, 0) Then
