@@ -196,13 +196,13 @@ Module ModuleGral
     Public Const KEY_QUERY_VALUE = &H1
     Public Const KEY_SET_VALUE = &H2
     ''' <summary>
-    ''' Traced: (&amp;H20000 Or &amp;H1 Or &amp;H8 Or &amp;H10) And Not &amp;H100000 gives
+    ''' (&amp;H20000 Or &amp;H1 Or &amp;H8 Or &amp;H10) And Not &amp;H100000 gives
     ''' &amp;H20019. Clearing SYNCHRONIZE has no effect here because none of the ORed rights include
     ''' it.
     ''' </summary>
     Public Const KEY_READ = ((STANDARD_RIGHTS_READ Or KEY_QUERY_VALUE Or KEY_ENUMERATE_SUB_KEYS Or KEY_NOTIFY) And (Not SYNCHRONIZE))
     ''' <summary>
-    ''' Traced: &amp;H20000 Or &amp;H2 Or &amp;H4 gives &amp;H20006.
+    ''' &amp;H20000 Or &amp;H2 Or &amp;H4 gives &amp;H20006.
     ''' </summary>
     Public Const KEY_WRITE = ((STANDARD_RIGHTS_WRITE Or KEY_SET_VALUE Or KEY_CREATE_SUB_KEY) And (Not SYNCHRONIZE))
     ''' <summary>
@@ -210,7 +210,7 @@ Module ModuleGral
     ''' </summary>
     Public Const KEY_EXECUTE = ((KEY_READ) And (Not SYNCHRONIZE))
     ''' <summary>
-    ''' Traced: &amp;H1F0000 Or &amp;H3F gives &amp;H1F003F, and masking out SYNCHRONIZE
+    ''' &amp;H1F0000 Or &amp;H3F gives &amp;H1F003F, and masking out SYNCHRONIZE
     ''' (&amp;H100000) leaves &amp;HF003F.
     ''' </summary>
     Public Const KEY_ALL_ACCESS = ((STANDARD_RIGHTS_ALL Or KEY_QUERY_VALUE Or KEY_SET_VALUE Or KEY_CREATE_SUB_KEY Or KEY_ENUMERATE_SUB_KEYS Or KEY_NOTIFY Or KEY_CREATE_LINK) And (Not SYNCHRONIZE))
@@ -444,7 +444,7 @@ Module ModuleGral
     ''' is missing. The return is 1 on success and -1 if any step raises an error.
     ''' </summary>
     Public Function WriteZoneAppend(ByVal txt As String) As Long
-        On Error GoTo err_Renamed
+        On Error GoTo errhandler
         Dim fic As Integer
         ' FreeFile hands out a file number not currently open, so this handle cannot clash with
         ' other open VB file handles.
@@ -454,7 +454,7 @@ Module ModuleGral
         FileClose(fic)
         WriteZoneAppend = 1
         Exit Function
-err_Renamed:
+errhandler:
         WriteZoneAppend = -1
     End Function
     ''' <summary>
@@ -463,7 +463,7 @@ err_Renamed:
     ''' here and later ones through WriteZoneAppend.
     ''' </summary>
     Public Function WriteZone(ByVal txt As String) As Long
-        On Error GoTo err_Renamed
+        On Error GoTo errhandler
         Dim fic As Integer
         fic = FreeFile
         FileOpen(fic, My.Application.Info.DirectoryPath & "\Zlist.dll", OpenMode.Output)
@@ -471,7 +471,7 @@ err_Renamed:
         FileClose(fic)
         WriteZone = 1
         Exit Function
-err_Renamed:
+errhandler:
         WriteZone = -1
     End Function
     ''' <summary>
@@ -479,7 +479,7 @@ err_Renamed:
     ''' one AddListZone per non-empty line. With no Zlist.dll there is nothing to load.
     ''' </summary>
     Public Sub LoadZone()
-        On Error GoTo err_Renamed
+        On Error GoTo errhandler
         Dim fic As Integer, txt As String
         If Not My.Computer.FileSystem.FileExists(My.Application.Info.DirectoryPath & "\Zlist.dll") Then Exit Sub
         fic = FreeFile
@@ -490,7 +490,7 @@ err_Renamed:
         Loop
         FileClose(fic)
         Exit Sub
-err_Renamed:
+errhandler:
         FileClose(fic)
     End Sub
     ''' <summary>
@@ -499,12 +499,12 @@ err_Renamed:
     ''' engine could not be loaded at all.
     ''' </summary>
     Public Sub LoaderSub()
-        On Error GoTo err_Renamed
+        On Error GoTo errhandler
         Loadingflag = True
         engineup = LoadEngine(My.Application.Info.DirectoryPath)
         Loadingflag = False
         Exit Sub
-err_Renamed:
+errhandler:
         engineup = -1
         Loadingflag = False
     End Sub
@@ -530,14 +530,14 @@ err_Renamed:
     ''' the message and the event, separated by "|".
     ''' </summary>
     Public Sub AddEvent(ByVal Mensaje As String, ByVal Evento As String)
-        On Error GoTo err_Renamed
+        On Error GoTo errhandler
         Dim fic As Integer
         fic = FreeFile
         FileOpen(fic, My.Application.Info.DirectoryPath & "\LogBook.log", OpenMode.Append)
         PrintLine(fic, Format(Now, "dd/MM/yyyy HH:mm:ss") & "|" & Mensaje & "|" & Evento)
         FileClose(fic)
         Exit Sub
-err_Renamed:
+errhandler:
         FileClose(fic)
     End Sub
     ''' <summary>
@@ -545,21 +545,21 @@ err_Renamed:
     ''' application folder; each call replaces the previous ones.
     ''' </summary>
     Public Sub writeCnfWdns(ByVal txt As String)
-        On Error GoTo err_Renamed
+        On Error GoTo errhandler
         Dim fic As Integer
         fic = FreeFile
         FileOpen(fic, My.Application.Info.DirectoryPath & "\CnfWdns.cnf", OpenMode.Output)
         PrintLine(fic, txt)
         FileClose(fic)
         Exit Sub
-err_Renamed:
+errhandler:
         FileClose(fic)
     End Sub
     ''' <summary>
     ''' Keeps the GUI's last-scan text in lastscan and in LastScan.log in the application folder.
     ''' </summary>
     Public Sub writeLastScan(ByVal txt As String)
-        On Error GoTo err_Renamed
+        On Error GoTo errhandler
         Dim fic As Integer
         lastscan = txt
         fic = FreeFile
@@ -567,7 +567,7 @@ err_Renamed:
         PrintLine(fic, txt)
         FileClose(fic)
         Exit Sub
-err_Renamed:
+errhandler:
         FileClose(fic)
     End Sub
     ''' <summary>
