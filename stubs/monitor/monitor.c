@@ -74,7 +74,7 @@ static Seen *seen[NBUCKET];            /* monitor thread only */
 
 /* Mono hands a VB Declare's ByVal String over as UTF-8 (VBByRefStr), Unicode or not;
    the engine keeps its own copy. */
-static char *to_utf8(const char *s)
+static char *copy_arg(const char *s)
 {
     return strdup(s ? s : "");
 }
@@ -328,7 +328,7 @@ static void walk(const char *p, int depth, int baseline)
 /* 0 loaded, 1 folder or monitor.def missing/unreadable, 2 not a valid definitions file */
 int LoadEngine(const char *path)
 {
-    char *p = to_utf8(path), file[PATH_MAX];
+    char *p = copy_arg(path), file[PATH_MAX];
     int rc = defs_path(p, file);
     free(p);
     if (rc) return rc;
@@ -366,7 +366,7 @@ int Update(const char *path1, const char *path2)
     if (!target[0]) return 4;
     Defs *m = calloc(1, sizeof *m), *d;
     for (int k = 0; k < 2 && !rc; k++) {
-        char *p = to_utf8(src[k]);
+        char *p = copy_arg(src[k]);
         if (*p && ++given && !(rc = defs_path(p, file)) && !(rc = parse_defs(file, &d))) {
             if (strcmp(d->date, m->date) > 0) strcpy(m->date, d->date);
             for (int i = 0; i < d->n; i++) add_sig(m, d->v[i].name, d->v[i].type, d->v[i].pat, d->v[i].len);
@@ -382,7 +382,7 @@ int Update(const char *path1, const char *path2)
 
 ScanFileStruct ScanFileAction(const char *name, int action)
 {
-    char *shown = to_utf8(name), *path = strdup(shown);
+    char *shown = copy_arg(name), *path = strdup(shown);
     fix_path(path);
     LOCK();
     for (int i = 0; i < scan_alerts.n; i++) { free(scan_alerts.v[i].name); free(scan_alerts.v[i].thread); }
@@ -409,7 +409,7 @@ int SetGUIID(int id) { LOCK(); guiid = id; UNLOCK(); return id; }
 /* Adds each line of val as a zone folder: 1 added, 0 all already listed, -1 empty. */
 int AddListZone(const char *val)
 {
-    char *all = to_utf8(val), *save, *z;
+    char *all = copy_arg(val), *save, *z;
     int rc = -1;
     LOCK();
     for (z = strtok_r(all, "\r\n", &save); z; z = strtok_r(NULL, "\r\n", &save)) {
@@ -431,7 +431,7 @@ int AddListZone(const char *val)
 /* 1 when the path is a zone or lies inside one, else 0. */
 int SearchZone(const char *val)
 {
-    char *p = to_utf8(val);
+    char *p = copy_arg(val);
     int found = 0;
     fix_path(p);
     LOCK();
