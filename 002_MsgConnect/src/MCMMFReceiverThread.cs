@@ -46,11 +46,11 @@ namespace MsgConnect
 			{
 				// Initialize the security descriptor object
 				if(!MapFileWrapper.InitializeSecurityDescriptor(out pDesc, MapFileWrapper.SECURITY_DESCRIPTOR_REVISION))
-					throw new MCError(6);
+					throw new MCError(MCError.SecurityInitFailed);
 
 				// Unrestrited access
 				if(!MapFileWrapper.SetSecurityDescriptorDacl(ref pDesc, true, null, false))
-					throw new MCError(6);
+					throw new MCError(MCError.SecurityInitFailed);
 
 				// Initialize the security attributes object
 				pSec = new SecurityAttributes();
@@ -72,7 +72,7 @@ namespace MsgConnect
 			// If the mutex already exists, then Initialize has already been called
 			//  this means that another object used the same MessengerName
 			//  to communicate with an instance of MMFTransport.
-			if (!IsNewMutex) throw new MCError(103);
+			if (!IsNewMutex) throw new MCError(MCError.MutexCreationFailed);
 
 			FReceiptEvent = new SysEvent(ref pSec, false, false, Owner.MessengerName + "_ReceiptEvent");
 			FRequestEvent = new SysEvent(ref pSec, false, false, Owner.MessengerName + "_RequestEvent");
@@ -90,12 +90,12 @@ namespace MsgConnect
 				Owner.MessengerName + "_Mapping");            // name of mapping object
 		
 			uint lastError = SysUtils.GetLastError();
-			if ((FMapping != IntPtr.Zero && lastError == 183) || (FMapping == IntPtr.Zero && lastError != 0))
+			if ((FMapping != IntPtr.Zero && lastError == MapFileWrapper.ERROR_ALREADY_EXISTS) || (FMapping == IntPtr.Zero && lastError != 0))
 			{		// If ERROR_ALREADY_EXISTS is set, then another object used the same
 				//  MessengerName to communicate with an instance of MMFTransport
 				//  Another object (not necessairly MMFTransport) has already created a mapping
 				//  with the same name (which is highly unlikely)
-				throw new MCError(102);
+				throw new MCError(MCError.MMFCreationFailed);
 			}
 
 			// ---map the file mapping (create a view)---
@@ -107,7 +107,7 @@ namespace MsgConnect
 				0);
 			if (mMFObject == IntPtr.Zero) 
 			{		// if this happens, the OS or memory are probably corrupted
-				throw new MCError(102);
+				throw new MCError(MCError.MMFCreationFailed);
 			}
 			
 			// Mark that the MMF is free by writing a 4096 in the first 4 bytes
@@ -246,7 +246,7 @@ namespace MsgConnect
 							long ticks_now = now.Ticks;
 							if(ticks_now < ticks_start) ticks_now += long.MaxValue - ticks_start;	// the timer jumped back, ouch
 							if (ticks_now > ticks_end && To != -1)
-								throw new MCError(13);
+								throw new MCError(MCError.TransportTimeout);
 							else if (To != -1)				// wait state again
 								To = (int)((ticks_end - ticks_now) / MCBaseConst.MSEC_TO_TICKS);
 							
@@ -266,7 +266,7 @@ namespace MsgConnect
 								ticks_now = now.Ticks;
 								if(ticks_now < ticks_start) ticks_now += long.MaxValue - ticks_start;	// the timer jumped back, ouch
 								if (ticks_now > ticks_end && To != -1)
-									throw new MCError(13);
+									throw new MCError(MCError.TransportTimeout);
 								else if (To != -1)				// wait state again
 									To = (int)((ticks_end - ticks_now) / MCBaseConst.MSEC_TO_TICKS);
 							
@@ -333,7 +333,7 @@ namespace MsgConnect
 							// Fail Cause Insuficient Memory
 							if(pInfo.IsSendMsg && !Terminated)
 							{
-								pInfo.MCError = 8;
+								pInfo.MCError = MCError.GenTransportFailure;
 								pInfo.State = MCMessageState.imsFailed;
 								lock(Owner) {
 									lock (Owner.OutgoingQueue.SyncRoot)

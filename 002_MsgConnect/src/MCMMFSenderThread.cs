@@ -102,7 +102,7 @@ namespace MsgConnect
 			string DMessenger = pInfo.DMessenger;
 			if(DMessenger == "")		// doesn't have a destination name (strange..)
 			{
-				pInfo.MCError = 8;
+				pInfo.MCError = MCError.GenTransportFailure;
 				Owner.DeliveryFailed(pInfo);				// <<<<
 				return;
 			}
@@ -113,7 +113,7 @@ namespace MsgConnect
 				false,
 				DMessenger + "_Mapping");
 			if (mMFObject == IntPtr.Zero) {
-				pInfo.MCError = 8;
+				pInfo.MCError = MCError.GenTransportFailure;
 				Owner.DeliveryFailed(pInfo);				// <<<<
 				return;
 			}
@@ -126,7 +126,7 @@ namespace MsgConnect
 				0,           // low-order 32 bits of file offset
 				0);
 			if (mMFview == IntPtr.Zero) {
-				pInfo.MCError = 8;
+				pInfo.MCError = MCError.GenTransportFailure;
 				Owner.DeliveryFailed(pInfo);				// <<<<
 				return;
 			}
@@ -150,7 +150,7 @@ namespace MsgConnect
 				try 
 				{
 					if (TMMFFreeMutex == null || TReceiptEvent == null || TRequestEvent == null || TReplyEvent == null)
-						throw new MCError(8);
+						throw new MCError(MCError.GenTransportFailure);
 					SendStream = new MemoryStream();
 					BinaryWriter w = new BinaryWriter(SendStream);
 					// -------WRITE THE FIRST BLOCK---------------
@@ -199,7 +199,7 @@ namespace MsgConnect
 					int w_result1 = WaitHandle.WaitAny(h, To, false);
 					// if the timeout ran
 					if(w_result1 == 0 || w_result1 == MCBaseConst.WAIT_TIMEOUT)
-						throw new MCError(13);
+						throw new MCError(MCError.TransportTimeout);
 					mutexOwned = true;
 
 					// --- SEND THE MESSAGE ---
@@ -233,7 +233,7 @@ namespace MsgConnect
 						long ticks_now = now.Ticks;
 						if(ticks_now < ticks_start) ticks_now += long.MaxValue - ticks_start;	// the timer jumped back, ouch
 						if (ticks_now > ticks_end && To != -1)
-							throw new MCError(13);
+							throw new MCError(MCError.TransportTimeout);
 						else if (To != -1)				// wait state again
 							To = (int)((ticks_end - ticks_now) / MCBaseConst.MSEC_TO_TICKS);
 							
@@ -242,7 +242,7 @@ namespace MsgConnect
 						int w_result2 = WaitHandle.WaitAny(h, To, false);
 						// if the timeout ran
 						if(w_result2 == 0 || w_result2 == MCBaseConst.WAIT_TIMEOUT)
-							throw new MCError(13);
+							throw new MCError(MCError.TransportTimeout);
 
 						if(SendStream.Position < SendStream.Length)		// last block will get receipt confirmation
 							TReceiptEvent.Set();		// TReceiptEvent.PulseEvent() might cause errors
@@ -274,7 +274,7 @@ namespace MsgConnect
 				{
 					if (mutexOwned || e is AbandonedMutexException)	// an abandoned mutex is acquired by the wait
 						TMMFFreeMutex.ReleaseMutex();
-					pInfo.MCError = e is MCError ? ((MCError)e).ErrorCode : 8;
+					pInfo.MCError = e is MCError ? ((MCError)e).ErrorCode : MCError.GenTransportFailure;
 					Owner.DeliveryFailed(pInfo);
 				}
 			}

@@ -139,18 +139,18 @@ namespace MsgConnect {
 			{
 				DestAddress += "\0";
 				if (DestAddress.IndexOf("|") == -1)
-					throw new MCError(5);
+					throw new MCError(MCError.BadDestinationName);
 
 				// Locate delimiters
 				int d=0;
 				while(DestAddress[d] != '|' && DestAddress[d] != '\0') ++d;
-				if (DestAddress[d] == '\0') throw new MCError(5);
+				if (DestAddress[d] == '\0') throw new MCError(MCError.BadDestinationName);
 
 				// Extract Destination Messenger name
 				string DMessenger;
 				if (d>0) 
 					DMessenger = DestAddress.Substring(0, d);
-				else throw new MCError(5);
+				else throw new MCError(MCError.BadDestinationName);
 			
 	
 				// Extract DQueue name and check if it's 0-terminated
@@ -160,7 +160,7 @@ namespace MsgConnect {
 				string DQueue;
 				if((d-f)>0)
 					DQueue = DestAddress.Substring(f, d-f);
-				else throw new MCError(5);
+				else throw new MCError(MCError.BadDestinationName);
 			
 				// Put data in MessageInfo
 				Info.DQueue = DQueue;
@@ -196,7 +196,7 @@ namespace MsgConnect {
 			if (this.Active)
 			{
 				if (this.MessengerName == null || this.MessengerName.Length == 0)
-					throw new MCError(101);
+					throw new MCError(MCError.NoMessengerName);
 
 				// ---create the sender thread, to send msgs from the outgoing queue---
 				this.FSenderThread = null;
@@ -253,7 +253,7 @@ namespace MsgConnect {
 						while (this.OutgoingQueue.Count > 0)
 						{
 							CancelMessageByID(((MCMessageInfo)this.OutgoingQueue[0]).Message.MsgID, 
-								51);
+								MCError.Shutdown);
 						}
 					} }
 			}

@@ -384,9 +384,9 @@ namespace MsgConnect
 			{
 				// Endpoint changes are allowed only in the issNotASocket and issInitialized
 				// states. In any later state, this setter and the three setters below throw
-				// MCError(202), and the field stays unchanged.
+				// MCError(MCError.WrongSocketState), and the field stays unchanged.
 				if( ( FState != MCSocketState.issNotASocket ) && ( FState != MCSocketState.issInitialized ) )
-					throw new MCError( 202 );
+					throw new MCError( MCError.WrongSocketState );
 
 				FLocalAddress = value;
 			}
@@ -401,7 +401,7 @@ namespace MsgConnect
 			set
 			{
 				if( ( FState != MCSocketState.issNotASocket ) && ( FState != MCSocketState.issInitialized ) )
-					throw new MCError( 202 );
+					throw new MCError( MCError.WrongSocketState );
 
 				FLocalPort = value;
 			}
@@ -417,7 +417,7 @@ namespace MsgConnect
 			set
 			{
 				if( ( FState != MCSocketState.issNotASocket ) && ( FState != MCSocketState.issInitialized ) )
-					throw new MCError( 202 );
+					throw new MCError( MCError.WrongSocketState );
 
 				FRemoteAddress = value;
 			}
@@ -432,7 +432,7 @@ namespace MsgConnect
 			set 
 			{
 				if( ( FState != MCSocketState.issNotASocket ) && ( FState != MCSocketState.issInitialized ) )
-					throw new MCError( 202 );
+					throw new MCError( MCError.WrongSocketState );
 
 				FRemotePort = value;
 			}

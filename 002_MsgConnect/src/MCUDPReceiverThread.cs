@@ -327,7 +327,7 @@ namespace MsgConnect
                                     {
                                         if (AInfo.IsSendMsg && !Terminated)
                                         {
-                                            AInfo.MCError = 8;
+                                            AInfo.MCError = MCError.GenTransportFailure;
                                             AInfo.State = MCMessageState.imsFailed;
                                             lock (Owner)
                                             {

@@ -174,7 +174,7 @@ namespace MsgConnect
                             port = FSendSocket.SendTo(dataBuf, dataLen, out sent, saddr, port);
                             if (port != 0)
                             {
-                                MessageFailed(207, ref Info, InfoState);
+                                MessageFailed(MCError.WrongSocketResult, ref Info, InfoState);
                             }
                             else if ((InfoState != MCMessageState.imsDispatching) || !Info.IsSendMsg || Info.Intermed)
                             {
@@ -183,12 +183,12 @@ namespace MsgConnect
                         }
                         else
                         {
-                            MessageFailed(204, ref Info, InfoState);
+                            MessageFailed(MCError.InvalidAddress, ref Info, InfoState);
                         }
                     }
                     else
                     {
-                        MessageFailed(52, ref Info, InfoState);
+                        MessageFailed(MCError.PacketTooLarge, ref Info, InfoState);
                     }
                 }
                 finally

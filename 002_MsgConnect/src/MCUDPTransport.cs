@@ -169,7 +169,7 @@ namespace MsgConnect
 
 			if(DestAddress.IndexOf("|")==-1)
 			{
-				throw new MCError(5); //Bad address
+				throw new MCError(MCError.BadDestinationName);
 			}
 
 			string recipient;
@@ -183,7 +183,7 @@ namespace MsgConnect
 			}
 			if(DestAddress[i]==0)
 			{
-				throw new MCError(5);
+				throw new MCError(MCError.BadDestinationName);
 			}
 
 
@@ -193,7 +193,7 @@ namespace MsgConnect
 			}
 			else
 			{
-				throw new MCError(5);
+				throw new MCError(MCError.BadDestinationName);
 			}
 
 
@@ -204,7 +204,7 @@ namespace MsgConnect
 			}
 			if(DestAddress[i]==0)
 			{
-				throw new MCError(5);
+				throw new MCError(MCError.BadDestinationName);
 			}
 			QService=DestAddress.Substring(j,i-j);
 
@@ -221,7 +221,7 @@ namespace MsgConnect
 			}
 			else
 			{
-				throw new MCError(5);
+				throw new MCError(MCError.BadDestinationName);
 			}
 
 
@@ -353,7 +353,7 @@ namespace MsgConnect
 					{
 						while(this.OutgoingQueue.Count>0)
 						{
-							this.CancelMessageByID(((MCMessageInfo)this.OutgoingQueue[0]).Message.MsgID,51);
+							this.CancelMessageByID(((MCMessageInfo)this.OutgoingQueue[0]).Message.MsgID,MCError.Shutdown);
 						}
 					}
 				}

@@ -510,13 +510,13 @@ namespace MsgConnect{
 
 		internal bool CancelMessageByID(long MsgID, Boolean Discard)  {
 		// convenient function to call from MCMessager
-			return CancelMessageByID(MsgID, 50, Discard);
+			return CancelMessageByID(MsgID, MCError.Cancelled, Discard);
 		}
 
 
 		internal bool CancelMessageByID(long MsgID)  {
 		// convenient function to call from MCMessager
-			return CancelMessageByID(MsgID, 50, false);
+			return CancelMessageByID(MsgID, MCError.Cancelled, false);
 		}
 	}
 
@@ -604,7 +604,7 @@ namespace MsgConnect{
 					hQueue = DestAddress.Substring(0, i);
 					ToTransport = FindTransportByID(hQueue);
 					if (ToTransport == null) {
-						throw new MCError(5);
+						throw new MCError(MCError.BadDestinationName);
 					}
 				} else {
 					ToTransport = this;
@@ -785,7 +785,7 @@ namespace MsgConnect{
 					lock (OutgoingQueue.SyncRoot) {
 						while (OutgoingQueue.Count > 0) {
 							CancelMessageByID(((MCMessageInfo)OutgoingQueue[0]).Message.MsgID,
-								51);
+								MCError.Shutdown);
 						}
 					}
 				}
@@ -898,7 +898,7 @@ namespace MsgConnect{
 			lock (this) {
 				if (FMessenger != null) {
 					if (!FMessenger.ValidateCredentials(Info)) {
-						Info.MCError = 16;
+						Info.MCError = MCError.WrongCredentials;
 						Info.State = MCMessageState.imsFailed;
 						if (Info.IsSendMsg) {
 							// bounce this message back
