@@ -70,7 +70,7 @@ namespace MsgConnect
 			int AdlerValue = AdlerBuffer (1, InData);
 
 			// Copy in the adler
-			for (int i = 0; i < 4; i++)
+			for (int i = 0; i < SizeOfInt32; i++)
 			{
 				OutData[i] = (byte) ((AdlerValue >> (i*8)) & 0xff);
 			}

@@ -457,7 +457,7 @@ namespace MsgConnect
                             }
                             else if (timeLeft < 0)
                             {
-                                result = 258;
+                                result = MCBaseConst.WAIT_TIMEOUT;
                                 break;
                             }
                         }
@@ -466,9 +466,9 @@ namespace MsgConnect
                         {
                             result = (uint)(waitResult - 2);
                         }
-                        else if (waitResult == 258)
+                        else if (waitResult == WaitHandle.WaitTimeout)
                         {
-                            result = 258;
+                            result = MCBaseConst.WAIT_TIMEOUT;
                         }
                     }
                     catch (System.ArgumentNullException)
@@ -486,7 +486,7 @@ namespace MsgConnect
                         }
                         else
                         {
-                            result = 258;
+                            result = MCBaseConst.WAIT_TIMEOUT;
                         }
                     }
                     catch (System.ArgumentNullException)
@@ -646,7 +646,7 @@ namespace MsgConnect
 				}
 				else
 				{
-					Result = (Info.ReplyFlag.WaitOne(timeLeft, false)) ? 0 : 258;
+					Result = (Info.ReplyFlag.WaitOne(timeLeft, false)) ? 0 : WaitHandle.WaitTimeout;
 				}
 				
 				if(Result == 0)
@@ -670,7 +670,7 @@ namespace MsgConnect
 					dtime -= baseTime;
 				}
 
-				timeLeft -= (int)(dtime / 10000);
+				timeLeft -= (int)(dtime / MCBaseConst.MSEC_TO_TICKS);
 
 				this.DispatchCompleteMessages();
 
@@ -694,7 +694,7 @@ namespace MsgConnect
 				}
 				else
 				{
-					timeLeft -= (int)(dtime / 10000);
+					timeLeft -= (int)(dtime / MCBaseConst.MSEC_TO_TICKS);
 				}				
 			}
 			while(tmpBlocking || timeLeft > 0);
@@ -843,7 +843,7 @@ namespace MsgConnect
 						case 1:
 							this.DispatchCompleteMessages();
 							break;
-						case 258:
+						case WaitHandle.WaitTimeout:
 							return false;
 						default:
 							tstLoop = false;

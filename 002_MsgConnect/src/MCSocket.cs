@@ -103,8 +103,7 @@ namespace MsgConnect
 		protected internal struct IncomingBuf // used by owned MCSocket descendants
 		{
 			/// <summary>
-			/// The constructor allocates a 512-byte array, the same size as this constant, using a
-			/// literal rather than the constant.
+			/// Size of the array the constructor allocates.
 			/// </summary>
 			internal const int INITIALSIZE = 512;
 			internal byte[]    Data;
@@ -126,7 +125,7 @@ namespace MsgConnect
 			FSocksPassword  = null;
 			FSocksVersion   = MCSocksVersion.mcSocksV5;
 			FSocksAuthentication = MCSocksAuthentication.saNoAuthentication;
-			FIncomingBuf.Data  = new byte[512];
+			FIncomingBuf.Data  = new byte[IncomingBuf.INITIALSIZE];
 			FIncomingBuf.Len   = 0;
 		}
 

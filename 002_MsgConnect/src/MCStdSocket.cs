@@ -259,8 +259,8 @@ namespace MsgConnect
 			}
 
 			// don't allow more than 5 pending connections
-			if (BackLog > 5)
-				BackLog = 5;
+			if (BackLog > MCSockConst.SOMAXCONN)
+				BackLog = MCSockConst.SOMAXCONN;
 
 			try
 			{

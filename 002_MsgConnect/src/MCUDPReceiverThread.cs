@@ -38,7 +38,7 @@ namespace MsgConnect
             }
             MCSockConst.WinsockErrorCheck(FRecvSocket.Bind());
 
-            int length = 512;
+            int length = MCUDPTransport.CONST_MAX_MSG_SIZE;
             FRecvBufSize = length;
             FRecvBuffer = new byte[length];
 
@@ -370,7 +370,7 @@ namespace MsgConnect
                                 }
                                 else
                                 {
-                                    if ((int)ReplyInfo.Message.DataType != 0)
+                                    if (ReplyInfo.Message.DataType != MCBinDataType.bdtConst)
                                     {
                                         if (ReplyInfo.Message.Data != null)
                                         {

@@ -303,7 +303,7 @@ namespace MsgConnect
                 }
 
                 header.dwSignature = 1346652485;
-                header.dwDataSize = DataLen + 20 + Info.SMessenger.Length + 4;
+                header.dwDataSize = DataLen + (int)SizeOf.Header + Info.SMessenger.Length + 4;
 
                 int add = 4;
                 add += 10;
