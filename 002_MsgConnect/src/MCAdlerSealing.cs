@@ -63,7 +63,7 @@ namespace MsgConnect
 			}
 
 			OutDataSize = InDataSize + SizeOfInt32;
-			OutData = new byte[(int) OutDataSize]; 
+			OutData = new byte[OutDataSize]; 
 
 			// Calculate the checksum of the bytes sent
 			if (InData.Length > InDataSize) Array.Resize(ref InData, InDataSize);
@@ -107,7 +107,7 @@ namespace MsgConnect
 			// OutDataSize is equal to InDataSize - size of the AdlerValue
 			OutDataSize = InDataSize - SizeOfInt32;
 
-			OutData = new byte [(int) OutDataSize];
+			OutData = new byte [OutDataSize];
 			
 			// Copy the packet
 			Array.Copy (InData, SizeOfInt32, OutData, 0, OutDataSize);

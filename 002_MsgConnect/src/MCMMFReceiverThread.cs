@@ -299,7 +299,7 @@ namespace MsgConnect
 						return;				// we have to consider the possibility of larger lengths
 					int SMLen = 0;
 					for (int i=0; i<4; i++)
-						SMLen |= (((int)ReceiveStream.ReadByte()) << (i*8));
+						SMLen |= (ReceiveStream.ReadByte() << (i*8));
 					if (ReceiveStream.Length < SMLen + 124) return;
 
 					// Read the messenger string
@@ -321,7 +321,7 @@ namespace MsgConnect
 					pInfo.ReadFromStream(ReceiveStream);
 					//--end of MessageInfo read
 
-					if((int)pInfo.State == (int)MCMessageState.imsDispatching)
+					if(pInfo.State == MCMessageState.imsDispatching)
 					{
 						//--------------start completing MessageInfo--------------
 

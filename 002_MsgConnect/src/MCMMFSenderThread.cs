@@ -51,7 +51,7 @@ namespace MsgConnect
 			{
 				try
 				{
-					WaitHandle[] h = {FStopEvent,(WaitHandle)Owner.OutgoingCount};
+					WaitHandle[] h = {FStopEvent,Owner.OutgoingCount};
 					switch (WaitHandle.WaitAny(h, -1, false))
 					{
 						case 0:
@@ -155,12 +155,12 @@ namespace MsgConnect
 					BinaryWriter w = new BinaryWriter(SendStream);
 					// -------WRITE THE FIRST BLOCK---------------
 					// IF a Sender Messenger is present
-					int LenSenderName = (int)pInfo.SMessenger.Length;
+					int LenSenderName = pInfo.SMessenger.Length;
 					if(LenSenderName > 0) {
 						// Write message length (4char Int32 - NOT preceeded by the '\0' character
 						//  which indicates an empty messenger, but by the 4 chars which represent
 						//  the Int32, since its value can never be 0).
-						w.Write((System.Int32)LenSenderName);
+						w.Write(LenSenderName);
 					}
 					// Copy messenger string into buffer
 					w.Write(System.Text.Encoding.ASCII.GetBytes(pInfo.SMessenger));

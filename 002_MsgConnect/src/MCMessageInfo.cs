@@ -131,7 +131,7 @@ namespace MsgConnect
 		{
 			BinaryReader rd;
 			rd = new BinaryReader(Stream, Encoding.Default);
-			Time = (DateTime)Utils.ToDateTime(rd.ReadDouble());
+			Time = Utils.ToDateTime(rd.ReadDouble());
 			OrigID=rd.ReadInt64();
 			if (rd.ReadInt32()==0) IsSendMsg=false; else IsSendMsg=true;
 

@@ -706,7 +706,7 @@ namespace MsgConnect
                     try
                     {
                         if (Info.State == MCMessageState.imsFailed)
-                            throw new MCError((int)Info.MCError);
+                            throw new MCError(Info.MCError);
 
                         MsgResult = Info.Message.Result;
                         Message.Result = MsgResult;
@@ -883,7 +883,7 @@ namespace MsgConnect
 				for(int i = 0; i < (this.IncomingQueue.Count); i++)
 				{
 					MCMessageInfo Info = (MCMessageInfo)(this.IncomingQueue[i]);
-					if(QueueName == null || ((System.String)Info.DQueue).ToLower().Equals(QueueName))
+					if(QueueName == null || Info.DQueue.ToLower().Equals(QueueName))
 					{
 						if((MsgCodeLow == 0 && MsgCodeHigh == 0) 
 							|| (Info.Message.MsgCode >= MsgCodeLow && Info.Message.MsgCode <= MsgCodeHigh))
@@ -1051,7 +1051,7 @@ namespace MsgConnect
 						else if(Info.State == MCMessageState.imsFailed)
 						{
 							if(Info.ErrorProc != null)
-								Info.ErrorProc(Info.UserData, ref Info.Message, (int)Info.MCError);
+								Info.ErrorProc(Info.UserData, ref Info.Message, Info.MCError);
 						}
 					}
 				}

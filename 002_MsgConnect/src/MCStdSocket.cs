@@ -410,7 +410,7 @@ namespace MsgConnect
 			if (State == MCSocketState.issConnected)
 			{
 				// protocol is TCP - call ordinal send() 
-				int rslt = Send(Data, (Int32)0, DataLen, out Sent);
+				int rslt = Send(Data, 0, DataLen, out Sent);
 				return rslt;
 			}
 			

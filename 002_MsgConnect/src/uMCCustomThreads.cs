@@ -63,8 +63,8 @@ namespace MsgConnect
 			FSocket = new MCStdSocket();
 			FSocket.LocalPort = 0;
 			FSocket.LocalAddress = "127.0.0.1";
-			MCSockConst.WinsockErrorCheck(((MCStdSocket)FSocket).Init(MCSocketType.istDatagram));
-			MCSockConst.WinsockErrorCheck(((MCStdSocket)FSocket).Bind());
+			MCSockConst.WinsockErrorCheck(FSocket.Init(MCSocketType.istDatagram));
+			MCSockConst.WinsockErrorCheck(FSocket.Bind());
 
 			FKickSocket = new MCStdSocket();
 			// KickSocket is initialized but not bound, so it gets no fixed local address here.
