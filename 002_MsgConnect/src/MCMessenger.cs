@@ -107,41 +107,41 @@ namespace MsgConnect
 		// Methods
 		public static MCMessage CreateMessageSimple(int MsgCode, int Param1, int Param2)
 		{
-			MCMessage tempCreateMessageSimple = new MCMessage();
-			tempCreateMessageSimple.MsgCode = MsgCode;
-			tempCreateMessageSimple.Param1 = Param1;
-			tempCreateMessageSimple.Param2 = Param2;
-			return tempCreateMessageSimple;
+			MCMessage Message = new MCMessage();
+			Message.MsgCode = MsgCode;
+			Message.Param1 = Param1;
+			Message.Param2 = Param2;
+			return Message;
 		}
 
 		public static MCMessage CreateMessageFromBinary(int MsgCode, int Param1, int Param2, byte[] Binary, bool IsVarData)
 		{
-			MCMessage tempCreateMessageFromBinary = new MCMessage();
-			tempCreateMessageFromBinary.MsgCode = MsgCode;
-			tempCreateMessageFromBinary.Param1 = Param1;
-			tempCreateMessageFromBinary.Param2 = Param2;
-			tempCreateMessageFromBinary.DataSize = Binary.Length;
-			tempCreateMessageFromBinary.Data = (byte[])Binary.Clone();
+			MCMessage Message = new MCMessage();
+			Message.MsgCode = MsgCode;
+			Message.Param1 = Param1;
+			Message.Param2 = Param2;
+			Message.DataSize = Binary.Length;
+			Message.Data = (byte[])Binary.Clone();
 			if(IsVarData)
-				tempCreateMessageFromBinary.DataType = MCBinDataType.bdtVar;
+				Message.DataType = MCBinDataType.bdtVar;
 			else
-				tempCreateMessageFromBinary.DataType = MCBinDataType.bdtFixed;
-			return tempCreateMessageFromBinary;
+				Message.DataType = MCBinDataType.bdtFixed;
+			return Message;
 		}
 
 		public static MCMessage CreateMessageFromText(int MsgCode, int Param1, int Param2, string Text, Encoding Encoder, bool IsVarData)
 		{
-			MCMessage tempCreateMessageFromText = new MCMessage();
-			tempCreateMessageFromText.MsgCode = MsgCode;
-			tempCreateMessageFromText.Param1 = Param1;
-			tempCreateMessageFromText.Param2 = Param2;
-			tempCreateMessageFromText.Data = Encoder.GetBytes(Text);
-			tempCreateMessageFromText.DataSize = tempCreateMessageFromText.Data.Length;
+			MCMessage Message = new MCMessage();
+			Message.MsgCode = MsgCode;
+			Message.Param1 = Param1;
+			Message.Param2 = Param2;
+			Message.Data = Encoder.GetBytes(Text);
+			Message.DataSize = Message.Data.Length;
 			if(IsVarData)
-				tempCreateMessageFromText.DataType = MCBinDataType.bdtVar;
+				Message.DataType = MCBinDataType.bdtVar;
 			else
-				tempCreateMessageFromText.DataType = MCBinDataType.bdtFixed;
-			return tempCreateMessageFromText;
+				Message.DataType = MCBinDataType.bdtFixed;
+			return Message;
 		}
 
 		private static byte CharIndex(char C)
@@ -216,10 +216,9 @@ namespace MsgConnect
 		{
 			DispatchCompleteMessages();
 
-			object iqsync;
 			lock(this)
 			{
-				lock(iqsync = this.IncomingQueue.SyncRoot)
+				lock(this.IncomingQueue.SyncRoot)
 				{
 					for(int i = 0; i < this.IncomingQueue.Count; )
 					{
@@ -599,7 +598,7 @@ namespace MsgConnect
 			long dtime;
 
 			bool FireProc;
-			bool tmpBlocking;
+			bool WaitForever;
 			WaitHandle[] handles = new System.Threading.WaitHandle[3];
 			FireProc = false;
 
@@ -630,7 +629,7 @@ namespace MsgConnect
             }
 
 			timeLeft = Timeout;
-			tmpBlocking = (Timeout == -1);
+			WaitForever = (Timeout == -1);
 
 			do
 			{
@@ -688,7 +687,7 @@ namespace MsgConnect
 					dtime -= baseTime;
 				}
 
-				if(tmpBlocking)
+				if(WaitForever)
 				{
 					timeLeft = -1;
 				}
@@ -697,7 +696,7 @@ namespace MsgConnect
 					timeLeft -= (int)(dtime / MCBaseConst.MSEC_TO_TICKS);
 				}				
 			}
-			while(tmpBlocking || timeLeft > 0);
+			while(WaitForever || timeLeft > 0);
 
             if (FireProc)
             {
@@ -907,20 +906,20 @@ namespace MsgConnect
 		private bool GetMessageSent(long MsgID)
 		{
 			MCMessageInfo Info;
-			bool tmpGetMessageSent = true;
+			bool Result = true;
 			for(int i = 0; i < this.FTransportList.Count; i++)
 			{
 				Info = ((MCBaseTransport)(this.FTransportList[i])).GetMessageByID(MsgID);
 				if(Info != null)
 				{
-					tmpGetMessageSent = Info.State == MCMessageState.imsWaiting;
+					Result = Info.State == MCMessageState.imsWaiting;
 					break;
 				}
 				else
-					tmpGetMessageSent = true;
+					Result = true;
 			}
 
-			return tmpGetMessageSent;
+			return Result;
 		}
 
 		// Properties
@@ -1074,16 +1073,16 @@ namespace MsgConnect
 					Destination = RouteAddress + "|" + Destination;
 			}
 
-            MCBaseTransport atmp;
+            MCBaseTransport Transport;
             int index = 0;
 			for(; index < (this.FTransportList.Count); index++)
 			{
-                atmp = (MCBaseTransport) this.FTransportList[index];
-                if (atmp.AddressValid(ref Destination, false))
+                Transport = (MCBaseTransport) this.FTransportList[index];
+                if (Transport.AddressValid(ref Destination, false))
                 {
-                    if (atmp.Active)
+                    if (Transport.Active)
                     {
-                        if (!((MCBaseTransport)(this.FTransportList[index])).DeliverMessage(Destination, Info))
+                        if (!Transport.DeliverMessage(Destination, Info))
                             continue;
                         Processed = true;
                         break;
