@@ -368,7 +368,7 @@ namespace MsgConnect
 					}
 					else
 					{
-						MCMessageInfo pInfo1 = null;
+						MCMessageInfo pSentInfo = null;
 						lock(Owner) {
 							lock(Owner.OutgoingQueue.SyncRoot)
 							{
@@ -376,38 +376,38 @@ namespace MsgConnect
 								for(SMLen = 0; SMLen < Owner.OutgoingQueue.Count; SMLen++)
 									if(((MCMessageInfo)Owner.OutgoingQueue[SMLen]).OrigID == pInfo.OrigID)
 									{
-										pInfo1 = (MCMessageInfo)Owner.OutgoingQueue[SMLen];
+										pSentInfo = (MCMessageInfo)Owner.OutgoingQueue[SMLen];
 										Owner.OutgoingQueue.RemoveAt(SMLen);
 										break;
 									}
 							} }
 						//--end of SendQueue search
 				
-						if(pInfo1 == null)
+						if(pSentInfo == null)
 						{
 							pInfo = null;					
 						}
 						else
 						{
-							if ((System.Byte)pInfo1.Message.DataType != MCBaseConst.mdtEmpty)	// not mdtEmpty
+							if ((System.Byte)pSentInfo.Message.DataType != MCBaseConst.mdtEmpty)	// not mdtEmpty
 							{
 								// free previous Message.Data, if any		
-								if(pInfo1.Message.Data != null) {
-									pInfo1.Message.DataSize = 0;
-									pInfo1.Message.Data = null;
+								if(pSentInfo.Message.Data != null) {
+									pSentInfo.Message.DataSize = 0;
+									pSentInfo.Message.Data = null;
 								}
 							
-								pInfo1.Message.DataSize = pInfo.Message.DataSize;
+								pSentInfo.Message.DataSize = pInfo.Message.DataSize;
 							
 								// ---read the message from the stream---
-								if(pInfo1.Message.DataSize > 0)
+								if(pSentInfo.Message.DataSize > 0)
 								{
-									pInfo1.Message.Data = MCBaseConst.MCMemAlloc(pInfo1.Message.DataSize);
-									ReceiveStream.Read(pInfo1.Message.Data, 0, pInfo.Message.DataSize);
+									pSentInfo.Message.Data = MCBaseConst.MCMemAlloc(pSentInfo.Message.DataSize);
+									ReceiveStream.Read(pSentInfo.Message.Data, 0, pInfo.Message.DataSize);
 								}
 								else
 								{
-									pInfo1.Message.Data = null;
+									pSentInfo.Message.Data = null;
 								}
 								//--end of reading-----it's time for more processing
 
@@ -415,13 +415,13 @@ namespace MsgConnect
 								pInfo.Message.Data = null;
 								pInfo.Message.DataSize = 0;
 							}	 // end of mdtMessageInfo
-							pInfo1.Message.Result = pInfo.Message.Result;
-							pInfo1.MCError = pInfo.MCError;
-							pInfo1.State = pInfo.State;
+							pSentInfo.Message.Result = pInfo.Message.Result;
+							pSentInfo.MCError = pInfo.MCError;
+							pSentInfo.State = pInfo.State;
 							pInfo = null;
 						
 							//--------fire the AOnCompleteMessage event and do extra processing---------
-							Owner.ReplyReceived(pInfo1);
+							Owner.ReplyReceived(pSentInfo);
 						}						//<<<<<<
 					}
 				}

@@ -319,12 +319,12 @@ namespace MsgConnect
 				if (Received != FIncomingBuf.Len)
 				{
 					// remaining portion of the data
-					int FleftInCache = (int)(FIncomingBuf.Len - Received);
-					byte[] FTempDataHolder = new byte[FleftInCache];
-					Array.Copy(FIncomingBuf.Data, Received, FTempDataHolder, 0, FleftInCache);
-					Array.Copy(FTempDataHolder, 0, FIncomingBuf.Data, 0, FleftInCache);
-					FTempDataHolder = null;
-					FIncomingBuf.Len = FleftInCache;
+					int LeftInCache = FIncomingBuf.Len - Received;
+					byte[] TempDataHolder = new byte[LeftInCache];
+					Array.Copy(FIncomingBuf.Data, Received, TempDataHolder, 0, LeftInCache);
+					Array.Copy(TempDataHolder, 0, FIncomingBuf.Data, 0, LeftInCache);
+					TempDataHolder = null;
+					FIncomingBuf.Len = LeftInCache;
 				}
 				else
 				{

@@ -95,8 +95,8 @@ namespace MsgConnect
 			this.FJobList.Clear();
 			for(uint i=0;i<this.FThreadList.Count;i++)
 			{
-				MCWorkerThread ABC=(MCWorkerThread)this.FThreadList[(int)i];
-				ABC.Terminate();
+				MCWorkerThread Worker=(MCWorkerThread)this.FThreadList[(int)i];
+				Worker.Terminate();
 			}
 			this.Unlock();
 

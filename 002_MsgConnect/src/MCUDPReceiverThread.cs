@@ -229,19 +229,19 @@ namespace MsgConnect
                     AMessenger = "";
                 }
 
-                string StrVal;
-                int IntVal = 0;
-                string StrVal2 = "";
+                string SenderIP;
+                int SenderPort = 0;
+                string SenderAddress = "";
 
-                if (MCUDPThread.ParseRemoteAddr(AMessenger, out StrVal, out IntVal))
+                if (MCUDPThread.ParseRemoteAddr(AMessenger, out SenderIP, out SenderPort))
                 {
-                    if (StrVal.CompareTo("0.0.0.0") != 0)
+                    if (SenderIP.CompareTo("0.0.0.0") != 0)
                     {
-                        DMessenger = StrVal + ":" + IntVal.ToString();
+                        DMessenger = SenderIP + ":" + SenderPort.ToString();
                     }
                     else
                     {
-                        DMessenger = remoteip + ":" + IntVal.ToString();
+                        DMessenger = remoteip + ":" + SenderPort.ToString();
                     }
                 }
                 else
@@ -249,7 +249,7 @@ namespace MsgConnect
                     DMessenger = AMessenger;
                 }
                 AMessenger = DMessenger;
-                StrVal2 = (string)DMessenger.Clone();
+                SenderAddress = (string)DMessenger.Clone();
                 if (SMessenger.Length > 0)
                 {
                     if (RecvPath.Length > 0)
@@ -286,7 +286,7 @@ namespace MsgConnect
                         if (SMessenger.Length > 0)
                         {
                             AInfo = new MCMessageInfo(ref AMsg);
-                            AInfo.SMessenger = StrVal2;
+                            AInfo.SMessenger = SenderAddress;
                             AInfo.DMessenger = DMessenger;
                             AInfo.RouteTo = SMessenger;
                             AInfo.Intermed = true;
@@ -313,7 +313,7 @@ namespace MsgConnect
                                 AMsg.DataSize = 0;
                                 AInfo = new MCMessageInfo(ref AMsg);
                                 AInfo.ReadFromStream(stream);
-                                AInfo.SMessenger = StrVal2;
+                                AInfo.SMessenger = SenderAddress;
                                 AInfo.DMessenger = DMessenger;
                                 AInfo.Timeout = (uint)Owner.MsgTimeout;
                                 AInfo.TransactCmd = (MCTransactCmd)SCmdID;

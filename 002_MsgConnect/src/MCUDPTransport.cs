@@ -72,7 +72,7 @@ namespace MsgConnect
 			{
 				if(this.FMessengerAddress!=value)
 				{
-					bool ORIGVAL=this.Active;
+					bool WasActive=this.Active;
 					this.Active=false;
 
 				
@@ -82,7 +82,7 @@ namespace MsgConnect
 					}
 				
 						this.FMessengerAddress=value;
-						this.Active=ORIGVAL;
+						this.Active=WasActive;
 						
 				}
 			}
@@ -98,10 +98,10 @@ namespace MsgConnect
 			{
 				if(this.FMessengerPort!=value)
 				{
-					bool ORIGVAL=this.Active;
+					bool WasActive=this.Active;
 					this.Active=false;
 					this.FMessengerPort=value;
-					this.Active=ORIGVAL;
+					this.Active=WasActive;
 				}
 			}
 		}
