@@ -21,9 +21,7 @@ namespace MsgConnect
 		}
 		internal virtual string TranslateAddress(string Address)
 		{
-			string Result;
-			Result = null;
-			return Result;
+			return null;
 		}
 		public MCMessenger Messenger
 		{

@@ -143,8 +143,7 @@ namespace MsgConnect
 
 			MCError = rd.ReadInt32();
 			State = (MCMessageState)rd.ReadInt32();
-			sbyte o=rd.ReadSByte();
-			this.Message.TransactCmd = (MCTransactCmd)o;
+			this.Message.TransactCmd = (MCTransactCmd)rd.ReadSByte();
 
 			Message.TransactID = rd.ReadInt16();
 			Message.Priority = rd.ReadSByte();

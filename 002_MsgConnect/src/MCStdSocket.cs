@@ -410,8 +410,7 @@ namespace MsgConnect
 			if (State == MCSocketState.issConnected)
 			{
 				// protocol is TCP - call ordinal send() 
-				int rslt = Send(Data, 0, DataLen, out Sent);
-				return rslt;
+				return Send(Data, 0, DataLen, out Sent);
 			}
 			
 			IPEndPoint RemoteIPEndPoint;

@@ -179,7 +179,6 @@ namespace MsgConnect
             string DQueue = "";
 
             error = FRecvSocket.ReceiveFrom(FRecvBuffer, FRecvBufSize, out recvcount, out remoteip, out remoteport);
-            bool result = false;
 
             if ((error == 0) && (recvcount > 7))
             {
@@ -410,8 +409,7 @@ namespace MsgConnect
                     }
                 }
             }
-            result = true;
-            return result;
+            return true;
         }
     }
 }

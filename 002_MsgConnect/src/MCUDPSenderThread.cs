@@ -160,19 +160,16 @@ namespace MsgConnect
             MCMessageInfo Info;
             MCMessageState InfoState;
 
-            bool result = true;
             if (PrepareMessage(out Info, out dataBuf, out dataLen, out InfoState))
             {
                 FSendingInfo = Info;
                 try
                 {
-                    port = MCUDPTransport.CONST_MAX_MSG_SIZE;
-                    if (dataLen <= port)
+                    if (dataLen <= MCUDPTransport.CONST_MAX_MSG_SIZE)
                     {
                         if (ParseRemoteAddr(Info.DMessenger, out saddr, out port))
                         {
-                            port = FSendSocket.SendTo(dataBuf, dataLen, out sent, saddr, port);
-                            if (port != 0)
+                            if (FSendSocket.SendTo(dataBuf, dataLen, out sent, saddr, port) != 0)
                             {
                                 MessageFailed(MCError.WrongSocketResult, ref Info, InfoState);
                             }
@@ -197,7 +194,7 @@ namespace MsgConnect
                     FCancelID = -1;
                 }
             }
-            return result;
+            return true;
         }
         protected void WriteHeader(MCInetHeader header, Stream s)
         {

@@ -16,9 +16,7 @@ namespace MsgConnect
         }
         public static string GetTempDir()/*#returns the location of the temporary folder*/
         {
-            string temp;
-            temp = System.IO.Path.GetTempPath();
-            return temp;
+            return System.IO.Path.GetTempPath();
         }
         public static byte[] MCMemAlloc(int size)
         {

@@ -1273,9 +1273,7 @@ namespace MCDataTree {
 
           this.LoadListFromStream(F, FF);
 
-          int i = 0;
-
-          this.IntLoadKey(F, i, "" + this.FDelimiter);
+          this.IntLoadKey(F, 0, "" + this.FDelimiter);
          
       }
 
