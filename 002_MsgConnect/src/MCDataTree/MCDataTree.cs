@@ -523,10 +523,10 @@ namespace MCDataTree {
      if (Entry != null) 
      {
       if (ii == -1) Entry.Invalidate();
-      if ((ii >= 0) && (Entry.ValueData.ValueType != 4) && (Entry.ValueData.ValueType != 8))
+      if ((ii >= 0) && (Entry.ValueData.ValueType != evt.MultiString) && (Entry.ValueData.ValueType != evt.MultiWideString))
       {
           Entry.Invalidate();
-          Entry.ValueData.ValueType = 4;
+          Entry.ValueData.ValueType = evt.MultiString;
           Entry.ValueData.MStrValue = new ArrayList();
       }
      } else {
@@ -545,20 +545,20 @@ namespace MCDataTree {
         bool wideUTF8 = Value != null && Value.Length > 3 && Value.Substring(0,3) == "\u00EF\u00BB\u00BF";
         bool SetType = 0 == ii;
         if (SetType) {
-          if (! wideUTF8 && Entry.ValueData.ValueType != 4) {
+          if (! wideUTF8 && Entry.ValueData.ValueType != evt.MultiString) {
               Entry.Invalidate();
-              Entry.ValueData.ValueType = 4;
+              Entry.ValueData.ValueType = evt.MultiString;
               Entry.ValueData.MStrValue = new ArrayList();
           } else
-          if (wideUTF8 && Entry.ValueData.ValueType != 8) {
+          if (wideUTF8 && Entry.ValueData.ValueType != evt.MultiWideString) {
               Entry.Invalidate();
-              Entry.ValueData.ValueType = 8;
+              Entry.ValueData.ValueType = evt.MultiWideString;
              Entry.ValueData.MWideStrValue   = new ArrayList();
           }
         }
 
 
-        if (Entry.ValueData.ValueType == 4) 
+        if (Entry.ValueData.ValueType == evt.MultiString) 
             Entry.ValueData.MStrValue.Add(DecodeAnsiString(Value));
          else if (wideUTF8)
                  Entry.ValueData.MWideStrValue.Add(DecodeUTF8string(Value));
@@ -569,7 +569,7 @@ namespace MCDataTree {
      STopKey = Value.ToLower().Trim();
 
      if ((STopKey == "false") || (STopKey == "true")) {
-        Entry.ValueData.ValueType  = 1;
+        Entry.ValueData.ValueType  = evt.Boolean;
         if (STopKey == "true") 
            Entry.ValueData.BoolValue = true;
         else Entry.ValueData.BoolValue = false;
@@ -578,7 +578,7 @@ namespace MCDataTree {
 
         try {
          ii = Int32.Parse(Value.Trim());
-         Entry.ValueData.ValueType = 2;
+         Entry.ValueData.ValueType = evt.Int;
          Entry.ValueData.IntValue = ii;
          continue;
         } catch {
@@ -586,20 +586,20 @@ namespace MCDataTree {
 
         try {
          double dd = Double.Parse(Value.Trim(), getDoubleFormat());
-         Entry.ValueData.ValueType  = 6;
+         Entry.ValueData.ValueType  = evt.Double;
          Entry.ValueData.DoubleValue = dd;
          continue;
         } catch {
         }
 
      if ((Value != "") && (Value.Length > 3) && (Value.ToLower().Substring(0,4) == "454c")) {
-       Entry.ValueData.ValueType = 5;
+       Entry.ValueData.ValueType = evt.Binary;
        Entry.ValueData.DataValue      = Str2Data(Value);
      } else if ((Value != "") && (Value.Length > 3) && (Value.Substring(0,3) == "\u00EF\u00BB\u00BF")) {
-           Entry.ValueData.ValueType = 7;
+           Entry.ValueData.ValueType = evt.WideString;
            Entry.ValueData.WideStrValue  = DecodeUTF8string(Value);
      } else {
-           Entry.ValueData.ValueType = 3;
+           Entry.ValueData.ValueType = evt.String;
            Entry.ValueData.StrValue  = DecodeAnsiString(Value);
      }
 
@@ -673,13 +673,13 @@ namespace MCDataTree {
                     continue;
                 }
                 if (Entry != null) {
-                    if ((ValueType == 4) ^ (Entry.ValueData.ValueType == 4)) {
-                        if (ValueType == 8) {
-                            Entry.ValueData.ValueType = 8;
+                    if ((ValueType == evt.MultiString) ^ (Entry.ValueData.ValueType == evt.MultiString)) {
+                        if (ValueType == evt.MultiWideString) {
+                            Entry.ValueData.ValueType = evt.MultiWideString;
                             Entry.ValueData.MWideStrValue = new ArrayList();
                         } else
-                            if (ValueType == 4) {
-                                Entry.ValueData.ValueType = 4;
+                            if (ValueType == evt.MultiString) {
+                                Entry.ValueData.ValueType = evt.MultiString;
                                 Entry.ValueData.MStrValue = new ArrayList();
                             } else
                                 Entry.Invalidate();
@@ -695,28 +695,28 @@ namespace MCDataTree {
 
 
                 switch (ValueType) {
-                    case 1:
+                    case evt.Boolean:
 
                         Entry.ValueData.BoolValue = R.ReadBoolean();
                         break;
-                    case 6:
+                    case evt.Double:
 
                         double d = R.ReadDouble();
                         Entry.ValueData.DoubleValue = this.turn_double(d);
                         break;
-                    case 2:
+                    case evt.Int:
 
                         int i = R.ReadInt32();
                         Entry.ValueData.IntValue = this.turn_int(i);
                         break;
-                    case 3:
+                    case evt.String:
                         Entry.ValueData.StrValue = this.ReadAnsiString(R, les);
                         break;
-                    case 7:
+                    case evt.WideString:
                         Entry.ValueData.WideStrValue = this.ReadWideString(R, les);
                         break;
 
-                    case 4:
+                    case evt.MultiString:
                         if (Entry.ValueData.MStrValue != null) Entry.ValueData.MStrValue = new ArrayList();
 
                         while (les > 0) {
@@ -726,7 +726,7 @@ namespace MCDataTree {
                         }
                         break;
 
-                    case 8:
+                    case evt.MultiWideString:
                         Entry.ValueData.MWideStrValue = new ArrayList();
 
                         while (les > 0) {
@@ -736,7 +736,7 @@ namespace MCDataTree {
                         }
                         break;
 
-                    case 5:
+                    case evt.Binary:
                         this.CheckLength(R, les);
                         Entry.ValueData.DataValue = new byte[les];
                         R.Read(Entry.ValueData.DataValue, 0, les);
@@ -771,26 +771,26 @@ namespace MCDataTree {
 
         switch (CurEntry.ValueData.ValueType)
         {
-         case 0: break;
-         case 6: S = S + CurEntry.ValueData.DoubleValue.ToString(getDoubleFormat());
+         case evt.Unknown: break;
+         case evt.Double: S = S + CurEntry.ValueData.DoubleValue.ToString(getDoubleFormat());
                  WriteAnsiString(W, DecodeAnsiString(S + "\n"), false);
                  break;
-         case 2: S  = S + CurEntry.ValueData.IntValue.ToString();
+         case evt.Int: S  = S + CurEntry.ValueData.IntValue.ToString();
                  WriteAnsiString(W, DecodeAnsiString(S + "\n"), false);
                  break;
-         case 1: if (this.FSimple)
+         case evt.Boolean: if (this.FSimple)
                   S = S + ((CurEntry.ValueData.BoolValue) ? 1 : 0);
                  else S = S + CurEntry.ValueData.BoolValue.ToString();
                  WriteAnsiString(W, DecodeAnsiString(S + "\n"), false);
                  break;
-         case 3: S = S + this.EncodeAnsiString(CurEntry.ValueData.StrValue);
+         case evt.String: S = S + this.EncodeAnsiString(CurEntry.ValueData.StrValue);
                  WriteAnsiString(W, DecodeAnsiString(S + "\n"), false);
                  break;
-         case 7: 
+         case evt.WideString: 
                  S = S + this.EncodeUTF8string(CurEntry.ValueData.WideStrValue);
                  WriteAnsiString(W, DecodeAnsiString(S + "\n"), false);
                  break;
-         case 4: j = 1;
+         case evt.MultiString: j = 1;
 
                  while (j  <= CurEntry.ValueData.MStrValue.Count) {
             WriteAnsiString(W, DecodeAnsiString(CurEntry.ValueName + "[" + (j - 1) + "]" + FDivChar + this.EncodeAnsiString((byte[])CurEntry.ValueData.MStrValue[j - 1]) + "\n"), false);
@@ -798,14 +798,14 @@ namespace MCDataTree {
                  }
                  break;
 
-         case 8: j = 1;
+         case evt.MultiWideString: j = 1;
 
                  while (j  <= CurEntry.ValueData.MWideStrValue.Count) {
             WriteAnsiString(W, DecodeAnsiString(CurEntry.ValueName + "[" + (j - 1) + "]" + FDivChar + this.EncodeUTF8string((string)CurEntry.ValueData.MWideStrValue[j - 1]) + "\n"), false);
                    j++;
                  }
                  break;
-         case 5: S = S + Data2Str(CurEntry.ValueData.DataValue);
+         case evt.Binary: S = S + Data2Str(CurEntry.ValueData.DataValue);
                  WriteAnsiString(W, DecodeAnsiString(S + "\n"), false);
                  break;
         }
@@ -848,7 +848,7 @@ namespace MCDataTree {
         while (i <= KeyEntry.Children.Count) {
             CurEntry = (MCTreeItem)KeyEntry.Children[i - 1];
 
-            if (CurEntry.ValueData.ValueType != 0) {
+            if (CurEntry.ValueData.ValueType != evt.Unknown) {
                 b = false;
                 W.Write(b);
                 WriteAnsiString(W, this.DecodeAnsiString(CurEntry.ValueName), true);
@@ -856,24 +856,24 @@ namespace MCDataTree {
                 l = 0;
 
                 switch (CurEntry.ValueData.ValueType) {
-                    case 1:
+                    case evt.Boolean:
                         l = 1;
                         break;
-                    case 6:
+                    case evt.Double:
                         l = 8;
                         break;
-                    case 2:
+                    case evt.Int:
                         l = 4;
                         break;
-                    case 3:
+                    case evt.String:
                         if (CurEntry.ValueData.StrValue != null)
                             l = CurEntry.ValueData.StrValue.Length;
                         else l = 0;
                         break;
-                    case 7:
+                    case evt.WideString:
                         l = CurEntry.ValueData.WideStrValue.Length * 2;
                         break;
-                    case 4:
+                    case evt.MultiString:
                         l = 0;
 
                         j = 1;
@@ -882,7 +882,7 @@ namespace MCDataTree {
                             j++;
                         }
                         break;
-                    case 8:
+                    case evt.MultiWideString:
                         l = 0;
                         j = 1;
                         while (j <= CurEntry.ValueData.MWideStrValue.Count) {
@@ -890,7 +890,7 @@ namespace MCDataTree {
                             j++;
                         }
                         break;
-                    case 5:
+                    case evt.Binary:
                         if (CurEntry.ValueData.DataValue == null) l = 0;
                         else l = CurEntry.ValueData.DataValue.Length;
                         break;
@@ -900,38 +900,38 @@ namespace MCDataTree {
                 W.Write(llc);
 
                 switch (CurEntry.ValueData.ValueType) {
-                    case 1:
+                    case evt.Boolean:
                         W.Write(CurEntry.ValueData.BoolValue);
                         break;
-                    case 6:
+                    case evt.Double:
                         double dc = this.turn_double(CurEntry.ValueData.DoubleValue);
                         W.Write(dc);
                         break;
-                    case 2:
+                    case evt.Int:
                         int ic = this.turn_int(CurEntry.ValueData.IntValue);
                         W.Write(ic);
                         break;
-                    case 3:
+                    case evt.String:
                         this.WriteAnsiString(W, CurEntry.ValueData.StrValue, false);
                         break;
-                    case 7:
+                    case evt.WideString:
                         this.WriteWideString(W, CurEntry.ValueData.WideStrValue, false);
                         break;
-                    case 4:
+                    case evt.MultiString:
                         j = 1;
                         while (j <= CurEntry.ValueData.MStrValue.Count) {
                             this.WriteAnsiString(W, (byte[])CurEntry.ValueData.MStrValue[j - 1], true);
                             j++;
                         }
                         break;
-                    case 8:
+                    case evt.MultiWideString:
                         j = 1;
                         while (j <= CurEntry.ValueData.MWideStrValue.Count) {
                             this.WriteWideString(W, (string)CurEntry.ValueData.MWideStrValue[j - 1], true);
                             j++;
                         }
                         break;
-                    case 5:
+                    case evt.Binary:
                         W.Write(CurEntry.ValueData.DataValue);
                         break;
                 }
@@ -1090,7 +1090,7 @@ namespace MCDataTree {
 
        FModified = true;
 
-       E.ValueData.ValueType = 0;
+       E.ValueData.ValueType = evt.Unknown;
 
        return E;
      }
@@ -1220,7 +1220,7 @@ namespace MCDataTree {
 
      if (E != null) return E.ValueData.ValueType;
 
-     return 0;
+     return evt.Unknown;
     }
 
    /**
@@ -1711,12 +1711,12 @@ namespace MCDataTree {
      Entry = this.GetValueEntry(Key, ValueName);
 
      if (Entry != null) {
-       if (Entry.ValueData.ValueType == 1) { 
+       if (Entry.ValueData.ValueType == evt.Boolean) { 
             Value = Entry.ValueData.BoolValue;
             return true;
        }
 
-       if (Entry.ValueData.ValueType == 2) {
+       if (Entry.ValueData.ValueType == evt.Int) {
             Value = (Entry.ValueData.IntValue != 0);
             return true;
        }
@@ -1741,14 +1741,14 @@ namespace MCDataTree {
      Entry = this.GetValueEntry(Key, ValueName);
 
      if (Entry != null) {
-       if (Entry.ValueData.ValueType == 2) {
+       if (Entry.ValueData.ValueType == evt.Int) {
            Value = Entry.ValueData.IntValue;
            return true;
        } else {
         try {
-        if (Entry.ValueData.ValueType == 3)
+        if (Entry.ValueData.ValueType == evt.String)
            Value = System.Convert.ToInt32(this.EncodeAnsiString(Entry.ValueData.StrValue),10);
-        else if (Entry.ValueData.ValueType == 7)
+        else if (Entry.ValueData.ValueType == evt.WideString)
                Value = System.Convert.ToInt32(Entry.ValueData.WideStrValue,10);
              else Value = DefValue;
         } catch { Value = DefValue; }
@@ -1772,7 +1772,7 @@ namespace MCDataTree {
 
      Entry = this.GetValueEntry(Key, ValueName);
 
-     if ((Entry != null) && (Entry.ValueData.ValueType == 4))
+     if ((Entry != null) && (Entry.ValueData.ValueType == evt.MultiString))
      {
        if (Strings != null) Strings.AddRange(Entry.ValueData.MStrValue);
 
@@ -1796,7 +1796,7 @@ namespace MCDataTree {
 
      Entry = this.GetValueEntry(Key, ValueName);
 
-     if ((Entry != null) && (Entry.ValueData.ValueType == 8))
+     if ((Entry != null) && (Entry.ValueData.ValueType == evt.MultiWideString))
      {
        if (Strings != null) Strings.AddRange(Entry.ValueData.MWideStrValue);
 
@@ -1823,28 +1823,28 @@ namespace MCDataTree {
 
      if (Entry != null) {
 
-      if (Entry.ValueData.ValueType == 4) {
+      if (Entry.ValueData.ValueType == evt.MultiString) {
          Value = String.Join(Environment.NewLine, Array.ConvertAll<byte[], string>((byte[][])Entry.ValueData.MStrValue.ToArray(typeof(byte[])), this.EncodeAnsiString));
          return true; 
-      } else if (Entry.ValueData.ValueType == 8) {
+      } else if (Entry.ValueData.ValueType == evt.MultiWideString) {
          Value = String.Join(Environment.NewLine, (string[])Entry.ValueData.MWideStrValue.ToArray(typeof(string)));
          return true; 
-      } else if (Entry.ValueData.ValueType == 3) {
+      } else if (Entry.ValueData.ValueType == evt.String) {
          Value = this.EncodeAnsiString(Entry.ValueData.StrValue);
          return true;
-      } else if (Entry.ValueData.ValueType == 7) {
+      } else if (Entry.ValueData.ValueType == evt.WideString) {
          Value = Entry.ValueData.WideStrValue;
          return true;
       } else 
-             if (Entry.ValueData.ValueType == 2) {
+             if (Entry.ValueData.ValueType == evt.Int) {
          Value = Entry.ValueData.IntValue.ToString();
          return true;
       } else 
-             if (Entry.ValueData.ValueType == 1) {
+             if (Entry.ValueData.ValueType == evt.Boolean) {
          Value = (Entry.ValueData.BoolValue) ? "true" : "false";
          return true;
       } else
-             if (Entry.ValueData.ValueType == 5) {
+             if (Entry.ValueData.ValueType == evt.Binary) {
          Value = this.Data2Str(Entry.ValueData.DataValue);
          return true;
       }
@@ -1893,18 +1893,18 @@ namespace MCDataTree {
      Entry = this.GetValueEntry(Key, ValueName);
 
      if (Entry != null) {
-       if (Entry.ValueData.ValueType == 6) {
+       if (Entry.ValueData.ValueType == evt.Double) {
           Value = Entry.ValueData.DoubleValue;
           return true;
        } else {
         try {
-        if (Entry.ValueData.ValueType == 3) 
+        if (Entry.ValueData.ValueType == evt.String) 
           Value = Convert.ToDouble(this.EncodeAnsiString(Entry.ValueData.StrValue), getDoubleFormat());
         else 
-            if (Entry.ValueData.ValueType == 7)
+            if (Entry.ValueData.ValueType == evt.WideString)
           Value = Convert.ToDouble(Entry.ValueData.WideStrValue, getDoubleFormat());
         else
-            if (Entry.ValueData.ValueType == 2)
+            if (Entry.ValueData.ValueType == evt.Int)
            Value = Entry.ValueData.IntValue;
         else   
            Value = DefValue;
@@ -1927,7 +1927,7 @@ namespace MCDataTree {
     {
     MCTreeItem E = GetValueEntry(Key, ValueName);
 
-    if ((E != null) && (E.ValueData.ValueType == 5)) {
+    if ((E != null) && (E.ValueData.ValueType == evt.Binary)) {
        Buffer = E.ValueData.DataValue;
        return true;
     }
@@ -2053,10 +2053,10 @@ namespace MCDataTree {
          TempEntry.Invalidate();
          TempEntry.ValueData.ValueType = NewType;
 
-        if (NewType == 4)
+        if (NewType == evt.MultiString)
           TempEntry.ValueData.MStrValue   = new ArrayList();
 
-        if (NewType == 8)
+        if (NewType == evt.MultiWideString)
           TempEntry.ValueData.MWideStrValue   = new ArrayList();
 
      }
@@ -2151,7 +2151,7 @@ namespace MCDataTree {
 
      MCTreeItem E = this.CreateValue("", ValueName);
 
-     E.ValueData.ValueType = 5;
+     E.ValueData.ValueType = evt.Binary;
      E.ValueData.DataValue = Buffer;
 
      this.FModified = true;
@@ -2185,7 +2185,7 @@ namespace MCDataTree {
 
      MCTreeItem E =  this.CreateValue("", ValueName);
 
-     E.ValueData.ValueType = 1;
+     E.ValueData.ValueType = evt.Boolean;
      E.ValueData.BoolValue = Value;
 
      this.FModified = true;
@@ -2218,7 +2218,7 @@ namespace MCDataTree {
 
      MCTreeItem E = this.CreateValue("", ValueName);
 
-     E.ValueData.ValueType = 6;
+     E.ValueData.ValueType = evt.Double;
      E.ValueData.DoubleValue = Value;
 
      this.FModified = true;
@@ -2249,7 +2249,7 @@ namespace MCDataTree {
 
      MCTreeItem E = this.CreateValue("", ValueName);
 
-     E.ValueData.ValueType = 2;
+     E.ValueData.ValueType = evt.Int;
      E.ValueData.IntValue = Value;
 
      this.FModified = true;
@@ -2284,7 +2284,7 @@ namespace MCDataTree {
      MCTreeItem E =  this.CreateValue("", ValueName);
 
 
-     E.ValueData.ValueType = 4;
+     E.ValueData.ValueType = evt.MultiString;
      E.ValueData.MStrValue     = new ArrayList();
      E.ValueData.MStrValue     = (ArrayList)Strings.Clone();
 
@@ -2319,7 +2319,7 @@ namespace MCDataTree {
 
      MCTreeItem E =  this.CreateValue("", ValueName);
 
-     E.ValueData.ValueType = 8;
+     E.ValueData.ValueType = evt.MultiWideString;
      E.ValueData.MWideStrValue = new ArrayList();
      E.ValueData.MWideStrValue = (ArrayList)Strings.Clone();
 
@@ -2352,7 +2352,7 @@ namespace MCDataTree {
 
      MCTreeItem E =  this.CreateValue("", ValueName);
 
-     E.ValueData.ValueType = 3;
+     E.ValueData.ValueType = evt.String;
      E.ValueData.StrValue = new byte[Value.Length];
      Array.Copy(Value, Value.GetLowerBound(0), E.ValueData.StrValue, E.ValueData.StrValue.GetLowerBound(0), Value.Length);
 
@@ -2386,7 +2386,7 @@ namespace MCDataTree {
 
      MCTreeItem E =  this.CreateValue("", ValueName);
 
-     E.ValueData.ValueType = 7;
+     E.ValueData.ValueType = evt.WideString;
      E.ValueData.WideStrValue = Value;
 
      this.FModified = true;
