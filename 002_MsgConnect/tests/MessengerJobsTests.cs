@@ -1,4 +1,4 @@
-// Issue 7: MCMessenger's jobs beyond SendMessage, MCRouter, credentials and MCDataTree,
+// MCMessenger's jobs beyond SendMessage, MCRouter, credentials and MCDataTree,
 // on the LOCAL and UDP (127.0.0.1) transports, through the library's own classes.
 using System;
 using System.IO;

@@ -1,4 +1,4 @@
-// Issue 3: the MMF (between two processes), UDP (127.0.0.1) and LOCAL transports and the
+// The MMF (between two processes), UDP (127.0.0.1) and LOCAL transports and the
 // transformers run under Mono on the native stand-ins in stubs/, used unlicensed.
 using System;
 using System.Diagnostics;
