@@ -371,7 +371,7 @@ namespace MsgConnect{
 
 		protected internal bool UnprepareDataBlock(string Remote, byte[] Data, int DataSize, ref byte[] OutputData, ref int OutputSize,
 												   int EncryptID, int CompressID, int SealID) {
-		bool Result, Done, Original, Corrupted;
+		bool Result, Done, Original, Unsealed;
 		bool IsChanged;
 		lock (FLinkCriticalSection) {
 			OutputData = Data;
@@ -380,7 +380,7 @@ namespace MsgConnect{
 			Result = false;
 			Done = false;
 			Original = false;
-			Corrupted = false;
+			Unsealed = false;
 
 			if (EncryptID != 0) {  // see if reverse decryption possible...
 				if (Encryptor != null && Encryptor.GetID() == EncryptID) {
@@ -411,16 +411,16 @@ namespace MsgConnect{
 						{
 							Data = OutputData;
 							DataSize = OutputSize;
-							Corrupted = true;
+							Unsealed = true;
 						}
 
 					} 
 				} else if (SealID == 0) {
-					Corrupted = true;  // no sealing algorithm was used for this data anyway
+					Unsealed = true;  // no sealing algorithm was used for this data anyway
 				}
 			}
 
-			if (Corrupted) {  // save time if no need for decoding
+			if (Unsealed) {  // save time if no need for decoding
 				if (CompressID > 0) {  // see if can decompress...
 					if (Compressor != null && Compressor.GetID() == CompressID) {
 
@@ -595,14 +595,14 @@ namespace MsgConnect{
 				Info.State = MCMessageState.imsWaiting;
 				MCDirectTransport ToTransport;
 				ToTransport = null;
-				string hQueue = (string)TransportID.Clone();
+				string DestMessenger = (string)TransportID.Clone();
 
 				i = DestAddress.IndexOf('|', 0, DestAddress.Length);
 
 				if (i >= 0) {
 				// fill remote messenger and queue parameters
-					hQueue = DestAddress.Substring(0, i);
-					ToTransport = FindTransportByID(hQueue);
+					DestMessenger = DestAddress.Substring(0, i);
+					ToTransport = FindTransportByID(DestMessenger);
 					if (ToTransport == null) {
 						throw new MCError(MCError.BadDestinationName);
 					}
@@ -617,7 +617,7 @@ namespace MsgConnect{
 
 				Info.Transport = this;
 				NewMsg.OrigID = Info.OrigID;
-				NewMsg.DMessenger = hQueue;
+				NewMsg.DMessenger = DestMessenger;
 				NewMsg.DQueue = DestAddress.Substring(i + 1, DestAddress.Length - (i + 1));
 				NewMsg.SMessenger = TransportID;
 				NewMsg.IsSendMsg = Info.IsSendMsg;
