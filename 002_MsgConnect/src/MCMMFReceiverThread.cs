@@ -99,22 +99,22 @@ namespace MsgConnect
 			}
 
 			// ---map the file mapping (create a view)---
-			IntPtr mMFObject = MapFileWrapper.MapViewOfFile(
+			IntPtr mMFview = MapFileWrapper.MapViewOfFile(
 				FMapping,     // handle to file-mapping object
 				MapFileWrapper.FILE_MAP_ALL_ACCESS, // read/write permission
 				0,           // high-order 32 bits of file offset
 				0,           // low-order 32 bits of file offset
 				0);
-			if (mMFObject == IntPtr.Zero) 
+			if (mMFview == IntPtr.Zero) 
 			{		// if this happens, the OS or memory are probably corrupted
 				throw new MCError(MCError.MMFCreationFailed);
 			}
 			
 			// Mark that the MMF is free by writing a 4096 in the first 4 bytes
-			Marshal.WriteInt32(mMFObject, 4096);
+			Marshal.WriteInt32(mMFview, 4096);
 
 			// unmap the file mapping (close the view)
-			MapFileWrapper.UnmapViewOfFile(mMFObject);
+			MapFileWrapper.UnmapViewOfFile(mMFview);
 		
 			// MMF free, release the semaphore
 			FMMFFreeMutex.ReleaseMutex();
@@ -196,20 +196,20 @@ namespace MsgConnect
 				try
 				{
 					// Map the MMF
-					IntPtr mMFObject = MapFileWrapper.MapViewOfFile(
+					IntPtr mMFview = MapFileWrapper.MapViewOfFile(
 						FMapping,     // handle to file-mapping object
 						MapFileWrapper.FILE_MAP_ALL_ACCESS, // read/write permission
 						0,           // high-order 32 bits of file offset
 						0,           // low-order 32 bits of file offset
 						0);
-					if (mMFObject == IntPtr.Zero) 
+					if (mMFview == IntPtr.Zero) 
 					{
 						return;
 					}
 
 					// Read the MMFHeader
 					MCMMFHeader pMMFHeader = new MCMMFHeader();
-					Marshal.PtrToStructure(mMFObject, pMMFHeader);
+					Marshal.PtrToStructure(mMFview, pMMFHeader);
 
 					try
 					{
@@ -227,7 +227,7 @@ namespace MsgConnect
 						// and read from MMF
 						do
 						{
-							Marshal.PtrToStructure(mMFObject, pMMFHeader);
+							Marshal.PtrToStructure(mMFview, pMMFHeader);
 							
 							// reposition if the block doesn't start at the current position
 							if(pMMFHeader.dwBlockStart != ReceiveStream.Position)
@@ -237,7 +237,7 @@ namespace MsgConnect
 
 							// COPY BLOCK INTO MEMORY STREAM
 							byte[] message = new byte[pMMFHeader.dwBlockSize];
-							MapFileWrapper.ReadArray(mMFObject, 24, message);	// 24 = sizeof(MMFHeader)
+							MapFileWrapper.ReadArray(mMFview, 24, message);	// 24 = sizeof(MMFHeader)
 							ReceiveStream.Write(message, 0, pMMFHeader.dwBlockSize);
 
 							// notify sender(s)
@@ -284,7 +284,7 @@ namespace MsgConnect
 					// Close the MMF
 					finally 	// just to make sure the MMF gets freed again
 					{	// unmap the file mapping
-						MapFileWrapper.UnmapViewOfFile(mMFObject);
+						MapFileWrapper.UnmapViewOfFile(mMFview);
 					}
 					// ---END READ MESSAGE---
 
@@ -373,11 +373,11 @@ namespace MsgConnect
 							lock(Owner.OutgoingQueue.SyncRoot)
 							{
 								//---look for the message in the SendQueue---
-								for(SMLen = 0; SMLen < Owner.OutgoingQueue.Count; SMLen++)
-									if(((MCMessageInfo)Owner.OutgoingQueue[SMLen]).OrigID == pInfo.OrigID)
+								for(int i = 0; i < Owner.OutgoingQueue.Count; i++)
+									if(((MCMessageInfo)Owner.OutgoingQueue[i]).OrigID == pInfo.OrigID)
 									{
-										pSentInfo = (MCMessageInfo)Owner.OutgoingQueue[SMLen];
-										Owner.OutgoingQueue.RemoveAt(SMLen);
+										pSentInfo = (MCMessageInfo)Owner.OutgoingQueue[i];
+										Owner.OutgoingQueue.RemoveAt(i);
 										break;
 									}
 							} }
