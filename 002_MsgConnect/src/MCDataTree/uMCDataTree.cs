@@ -45,7 +45,7 @@ namespace MCDataTree
 		/// </summary>
 		public bool DubFrom(MCTreeItem Peer, bool CopySubKeys, bool CopyValue)
 		{
-			MCTreeItem NewItem, OLdItem;
+			MCTreeItem NewItem, OldItem;
 			bool Result = true;
 			if(Peer == null)
 				return false;
@@ -96,13 +96,13 @@ namespace MCDataTree
 			// its value, and the first false result stops the loop.
 			for(long i = 1; i <= Peer.FChildren.Count;  i++)
 			{
-				OLdItem = (MCTreeItem)Peer.FChildren[(int)i-1];
-				if(CopySubKeys || !OLdItem.FIsKey)
+				OldItem = (MCTreeItem)Peer.FChildren[(int)i-1];
+				if(CopySubKeys || !OldItem.FIsKey)
 				{
 					NewItem = new MCTreeItem();
 					NewItem.Parent = this;
-					NewItem.FValueName = OLdItem.FValueName;
-					Result = Result && NewItem.DubFrom(OLdItem, CopySubKeys, true);
+					NewItem.FValueName = OldItem.FValueName;
+					Result = Result && NewItem.DubFrom(OldItem, CopySubKeys, true);
 					if(!Result)
 						break;
 				}
